@@ -3,7 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Text.RegularExpressions;
 using System.Threading;
-using CoApp = IXVEVO.ActiveCheckLocalMode.Constants.ACLMConstants;
+using CoApp = IXVEVO.ActiveCheckLocalMode.ServiceFacade.ACLMConstants;
 
 namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
 {
