@@ -94,16 +94,16 @@ namespace HPResources
 
             for (int i = 0; i < serverResources.Count; i++)
             {
-                string serverName = ((Resource)serverResources[i]).Name;
-                System.Version serverVer = ((Resource)serverResources[i]).Version;
+                string serverName = ((Disclaimer)serverResources[i]).Name;
+                System.Version serverVer = ((Disclaimer)serverResources[i]).Version;
 
                 bool newResource = false;
 
                 for (int j = 0; j < localResources.Count; j++)
-                    if (serverName.Equals(((Resource)localResources[j]).Name))
+                    if (serverName.Equals(((Disclaimer)localResources[j]).Name))
                     {
                         newResource = true;
-                        if (serverVer > ((Resource)localResources[j]).Version)
+                        if (serverVer > ((Disclaimer)localResources[j]).Version)
                         {
                             updateList.Add(serverName);
                         }
@@ -139,7 +139,7 @@ namespace HPResources
             serverXml.XmlResolver = null;
             serverXml.Load(serverPath);
 
-            serVer = new System.Version(serverXml.DocumentElement.SelectSingleNode("/GARRIRA_Disc/Disclaimer").InnerText);
+            serVer = new System.Version(serverXml.DocumentElement.SelectSingleNode("/GARRIRA_Disc/DiscVersion").InnerText);
 
             if (serVer > locVer)
                 return true;

@@ -133,7 +133,7 @@ namespace HPResources
                 {
 
                     Directory.CreateDirectory(getMainAppPath() + "Resources\\Translations\\" + currentLocale);
-                    Directory.CreateDirectory(windowsRoot + "\\Help\\Oem\\" + currentLocale);
+                    Directory.CreateDirectory(windowsRoot + "\\Help\\OEM\\" + currentLocale);
                 }
 
             }

@@ -404,11 +404,11 @@ namespace HPResources
                 System.Version version = new System.Version(node["Version"].InnerText);
                 Resource r = new Resource(name, version);
                 r.GARRIRAImage = "";
-                if (r.RedirectURL != null)
+                if (node["RedirectURL"] != null)
                 {
                     r.RedirectURL = node["RedirectURL"].InnerText;
                 }
-                if (r.CSS != null)
+                if (node["CSS"] != null)
                 {
                     r.CSS = node["CSS"].InnerText;
                 }
@@ -477,7 +477,7 @@ namespace HPResources
             localXml = null;
             HelperMethods.setHASVersion(serVer.ToString());
             serverXml.Save(HelperMethods.getMainAppPath() + "Resources\\GARRIRA_H1S.xml");
-            File.Copy(HelperMethods.getMainAppPath() + "Resources\\GARRIRA_H1S.xml", strRoot + "\\help\\oem\\scripts\\GARRIRA_H1S.xml", true);
+            File.Copy(HelperMethods.getMainAppPath() + "Resources\\GARRIRA_H1S.xml", strRoot + "\\Help\\OEM\\scripts\\GARRIRA_H1S.xml", true);
         }
         #endregion
     }

@@ -66,10 +66,39 @@ namespace Suite.Tests
             return path;
         }
 
+        /// <summary>Starts the server stand-in on a free port of 127.0.0.1 serving a folder of the sandbox; returns "127.0.0.1:port".</summary>
+        public string Serve(string relative)
+        {
+            var psi = new ProcessStartInfo(Path.Combine(Root, "stubs", "bin", "fileserver"), Quote(this[relative])) { UseShellExecute = false, RedirectStandardOutput = true };
+            server = Process.Start(psi);
+            string port = server.StandardOutput.ReadLine().Split(' ')[1];
+            new System.Threading.Thread(() => server.StandardOutput.ReadToEnd()) { IsBackground = true }.Start();
+            return "127.0.0.1:" + port;
+        }
+
+        /// <summary>Writes a ZIP archive (the suite's .cab files) holding one file.</summary>
+        public string Zip(string relative, string entry, string text)
+        {
+            string path = this[relative];
+            Directory.CreateDirectory(Path.GetDirectoryName(path));
+            using (var zip = System.IO.Compression.ZipFile.Open(path, System.IO.Compression.ZipArchiveMode.Create))
+            using (var w = new StreamWriter(zip.CreateEntry(entry).Open()))
+                w.Write(text);
+            return path;
+        }
+
+        /// <summary>The calls the stand-in programs recorded.</summary>
+        public string Calls => File.Exists(this["calls.log"]) ? File.ReadAllText(this["calls.log"]) : "";
+
+        Process server;
+
         public void Dispose()
         {
+            if (server != null && !server.HasExited) server.Kill();
             try { Directory.Delete(Dir, true); } catch (IOException) { } catch (UnauthorizedAccessException) { }
         }
+
+        public static void MakeExecutable(string path) => Process.Start("chmod", "+x " + Quote(path)).WaitForExit();
 
         static string Quote(string a) => "'" + a.Replace("'", "'\\''") + "'";
 
