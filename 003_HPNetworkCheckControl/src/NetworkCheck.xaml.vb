@@ -280,6 +280,7 @@ Partial Public Class NetworkCheck
         ' values.
         _signalStrength = 0
         _security = ""
+        _routerSSID = ""
 
         If isActiveNicWireless Then
             Dim connectedSSID As Wlan.WlanConnectionAttributes = getCurrentWirelessConnection()
@@ -689,8 +690,9 @@ Partial Public Class NetworkCheck
             If isDebug Then debugMessage("Exception in TestUrl while getting response: " & ex.Message)
         End Try
         If response Is Nothing Then Return testUrlStatus.Failure
-        If response.StatusCode = HttpStatusCode.OK Then Return testUrlStatus.Success
+        If response.StatusCode = HttpStatusCode.OK Then response.Close() : Return testUrlStatus.Success
         response.Close()
+        Return testUrlStatus.Failure
     End Function
 
     ''' <summary>
@@ -738,7 +740,7 @@ Partial Public Class NetworkCheck
             Try
                 Shell(Environment.ExpandEnvironmentVariables("%systemroot%\system32\rundll32.exe ndfapi,NdfRunDllDiagnoseIncident"), AppWinStyle.NormalFocus)
             Catch ex2 As Exception
-                If isDebug Then debugMessage("Exception in WindowsDiag: " & ex.Message)
+                If isDebug Then debugMessage("Exception in WindowsDiag: " & ex2.Message)
             End Try
         End Try
     End Sub
@@ -778,6 +780,7 @@ Partial Public Class NetworkCheck
 
         Try
             mycomputer = New Microsoft.VisualBasic.Devices.Computer
+            AddHandler mycomputer.Network.NetworkAvailabilityChanged, AddressOf MyComputerNetwork_NetworkAvailabilityChanged
         Catch ex As Exception
             If isDebug Then debugMessage("Exception instantiating Computer: " & ex.Message)
         End Try
