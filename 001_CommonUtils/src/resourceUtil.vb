@@ -31,7 +31,7 @@ Public Class ResourceUtil
         'Get file info for the output file
         objStreamWriter = New FileInfo(saveFile)
         'Create quick disk-based file stream for writing out the prequisite dll
-        fileWriter = objStreamWriter.OpenWrite
+        fileWriter = objStreamWriter.Create
         ' Manifest names are assembly name plus "." plus file name, e.g. "Setup.a.dll" for an
         ' entry assembly named Setup.
         objStreamReader = entry_assembly.GetManifestResourceStream(entry_assembly.GetName.Name + internalResourceFile)
@@ -52,11 +52,11 @@ Public Class ResourceUtil
 
     Private Shared Function getRegsvrStartInfo() As ProcessStartInfo
 
-        Dim regsvrExeFile As String = "c:\windows\system32\regsvr32.exe"
+        Dim regsvrExeFile As String = Environ("windir") & "\system32\regsvr32.exe"
 
         ' A 64-bit process (AMD64 or IA64) calls the 32-bit regsvr32 under SysWOW64.
         If Environ("PROCESSOR_ARCHITECTURE").Contains("64") Then
-            regsvrExeFile = "c:\windows\syswow64\regsvr32.exe"
+            regsvrExeFile = Environ("windir") & "\syswow64\regsvr32.exe"
         End If
 
         Dim regsvrStartInfo As ProcessStartInfo = New ProcessStartInfo(regsvrExeFile)

@@ -170,12 +170,12 @@ Public Class ResourceFileFormat
                     Return
                 End If
 
-                ' The resource name is always "appName", and each entry's Key attribute
+                ' The resource name is always "appName", and each entry's Key attribute (an LCID)
                 ' supplies the locale instead of the locale found from the path.
                 If rootNode.Name = "AppManagementSetting" Then
                     type = fileFormatType.TSRegXML
-                    For Each appDataSource As XmlNode In rootNode.SelectNodes("LocalizedDisplayNames/Entries/Entry")
-                        resources.Add(New locResource("appName", appDataSource.Attributes.GetNamedItem("Value").Value, appDataSource.Attributes.GetNamedItem("Key").Value))
+                    For Each appDataSource As XmlNode In rootNode.SelectNodes("AppDataSource/LocalizedDisplayNames/Entries/Entry")
+                        resources.Add(New locResource("appName", appDataSource.Attributes.GetNamedItem("Value").Value, localeLookupXmlDoc.DocumentElement.SelectSingleNode("lookup[lcid='" & appDataSource.Attributes.GetNamedItem("Key").Value & "']/fiveLetter").InnerText))
                     Next
                     Return
                 End If

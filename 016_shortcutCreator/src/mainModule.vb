@@ -16,7 +16,7 @@ Public Module mainModule
         End If
 
         'this method assumes resourceUpdater.dll is in the same folder as shortcutCreator.exe
-        Dim resupdaterDLL = """" & ResourceUtil.entry_assembly.Location.Substring(0, ResourceUtil.entry_assembly.Location.LastIndexOf("\")) & "\resourceUpdater.dll"""
+        Dim resupdaterDLL = IO.Path.GetDirectoryName(ResourceUtil.entry_assembly.Location) & "\resourceUpdater.dll"
         ResourceUtil.RegisterDLL(resupdaterDLL)
 
         Try
