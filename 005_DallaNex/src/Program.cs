@@ -118,7 +118,7 @@ namespace DallaNex
         {
             try
             {
-                RegistryKey HPHCKey = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\HPHC");
+                RegistryKey HPHCKey = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC");
                 object val = HPHCKey.GetValue("Lang");
                 // A missing key makes HPHCKey null, and a non-string value fails the cast; both
                 // cases are caught and give en-US.
@@ -127,14 +127,14 @@ namespace DallaNex
             catch { return "en-US";}
         }
 
-        ///<summary> Used to access HKEY_LOCAL_MACHINE\SOFTWARE\Hewlett-Packard\HPActiveSupport on all platforms </summary>
+        ///<summary> Used to access HKEY_LOCAL_MACHINE\SOFTWARE\MellaDor\HPActiveSupport on all platforms </summary>
         private static string set64BitPath()
         {
             try
             {
                 // The Wow6432Node path is used only if that subkey exists; otherwise the plain
                 // SOFTWARE path is read.
-                if (Registry.LocalMachine.OpenSubKey("Software\\Wow6432Node\\Hewlett-Packard\\HPActiveSupport") != null)
+                if (Registry.LocalMachine.OpenSubKey("Software\\Wow6432Node\\MellaDor\\HPActiveSupport") != null)
                     return "Wow6432Node\\";
                 return "";
             }
