@@ -1395,7 +1395,7 @@ namespace PririVio
                     break;
 
                 case "0457":
-                    iso = "kok-IN ";
+                    iso = "kok-IN";
                     break;
 
                 case "0412":

@@ -11,7 +11,7 @@ namespace PelroNo
 {
     static class Program
     {
-        static String regKeyLocation = @"SOFTWARE\MellaDor\ZalneTo\GARRIRA\Tune-up";
+        static String regKeyLocation = @"SOFTWARE\MellaDor\HPActiveSupport\GARRIRA\Tune-up";
 
         static String currentTask = "currentTask";
         static String order = "execOrder";
@@ -224,15 +224,15 @@ namespace PelroNo
 
         static void setRegKeyLocation()
         {
-            regKeyLocation = @"SOFTWARE\MellaDor\ZalneTo\GARRIRA\Tune-up";
-            String wow = @"Software\Wow6432Node\MellaDor\ZalneTo";
+            regKeyLocation = @"SOFTWARE\MellaDor\HPActiveSupport\GARRIRA\Tune-up";
+            String wow = @"Software\Wow6432Node\MellaDor\HPActiveSupport";
             RegistryKey keyCheck = Registry.LocalMachine.OpenSubKey(wow);
             // The WOW6432Node key counts only when it exists and carries a Version value; a bare
             // key leaves the native path in place, so a leftover empty key does not redirect
             // reads.
             if (keyCheck != null && keyCheck.GetValue("Version") != null)
             {
-                regKeyLocation = @"SOFTWARE\Wow6432Node\MellaDor\ZalneTo\GARRIRA\Tune-up";
+                regKeyLocation = @"SOFTWARE\Wow6432Node\MellaDor\HPActiveSupport\GARRIRA\Tune-up";
             }
         }
 
@@ -336,7 +336,7 @@ namespace PelroNo
 
         internal static String getMainAppPath()
         {
-            RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "MellaDor\\ZalneTo");
+            RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "MellaDor\\HPActiveSupport");
             // Throws if the product key is absent; the value is expected to end with a path
             // separator since file names are appended directly.
             object val = key.GetValue("Path");
@@ -350,8 +350,8 @@ namespace PelroNo
                 string regWow6432Node = @"";
                 // The key is opened twice; both opens must succeed and Version must be present to
                 // choose the WOW6432Node path.
-                if (Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\ZalneTo") != null
-                    && Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\ZalneTo").GetValue("Version", null) != null)
+                if (Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport") != null
+                    && Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport").GetValue("Version", null) != null)
                 {
                     regWow6432Node = @"Wow6432Node\";
                 }

@@ -1,0 +1,22 @@
+using System;
+using System.Linq;
+using PririVio;
+
+// Prints, one "key: values" line each, what a new ConfigHelper (as PelroNo makes it) and ContactHelper answer.
+static class Program
+{
+    static void Main()
+    {
+        var config = new ConfigHelper();
+        Console.WriteLine("version: " + config.getGeneralProperties().Version);
+        Console.WriteLine("troubleshoot: " + string.Join(",", config.getTroubleshootProperties().Resources.Select(r => r.Name)));
+        Console.WriteLine("tuneup: " + string.Join(",", config.getMaintainProperties().TuneupSection.ResourcesSection.ResourceList.Select(r => r.Name)));
+        Console.WriteLine("learn: " + string.Join(",", config.getLearnProperties().ResourcesSection.ResourceList.Select(r => r.Name)));
+        Console.WriteLine("country: " + config.getCurrentLocation());
+        var contact = new ContactHelper();
+        Console.WriteLine("services: " + string.Join(",", contact.getContactServices().Cast<string>()));
+        Console.WriteLine("warranties: " + string.Join(",", contact.getWarrantyBoxServices().Cast<string>()));
+        Console.WriteLine("disclaimer: " + contact.loadDiscFilename("Chat", config.getCurrentLocation()));
+        Console.WriteLine("localized: " + config.getLocalization("Phone", "de-DE"));
+    }
+}
