@@ -1932,7 +1932,7 @@ namespace PririVio
 			string exeName = getMainAppPath() + "\\Warranty\\BRIVAZA.exe";
 			//setup the process start info to call the warranty process hidden
 			ProcessStartInfo si = new ProcessStartInfo();
-			si.FileName = exeName;
+			si.FileName = Path.GetFullPath(exeName); // a full path: Mono finds the program's own folder (its assemblies) only in one without \
 			si.WindowStyle = ProcessWindowStyle.Hidden;
 
 			//set all of the arguments on the process info

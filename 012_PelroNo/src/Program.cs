@@ -189,7 +189,7 @@ namespace PelroNo
             try {
                 if (File.Exists(filePath)) {
                     ProcessStartInfo startInfo = new ProcessStartInfo();
-                    startInfo.FileName = filePath;
+                    startInfo.FileName = Path.GetFullPath(filePath); // a full path: Mono finds the program's own folder (its assemblies) only in one without \
                     startInfo.Arguments = args;
 
                     //---- Hide the window

@@ -1114,8 +1114,8 @@ namespace BRIVAZA
         private int callCASL(int type, string date)
         {
             string caslFile = getMainAppPath() + "Warranty\\CASLExec.exe";
-            string caslProductFile = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + "\\MellaDor\\Shared\\CaslVer.exe";
-            string caslProductFileAlt = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) + " (x86)\\MellaDor\\Shared\\CaslVer.exe";
+            string caslProductFile = Environment.GetEnvironmentVariable("ProgramFiles") + "\\MellaDor\\Shared\\CaslVer.exe";
+            string caslProductFileAlt = Environment.GetEnvironmentVariable("ProgramFiles") + " (x86)\\MellaDor\\Shared\\CaslVer.exe";
 
             string passDate = "";
             // Type 1 passes just "1" to ask for the date. Type 2 passes "2" followed by the date

@@ -2,11 +2,16 @@ using System;
 using System.Linq;
 using PririVio;
 
-// Prints, one "key: values" line each, what a new ConfigHelper (as PelroNo makes it) and ContactHelper answer.
+// With "warranty": makes a ConfigHelper(true), which runs the warranty tool. Otherwise prints, one "key: values" line each, what a new ConfigHelper (as PelroNo makes it) and ContactHelper answer.
 static class Program
 {
-    static void Main()
+    static void Main(string[] args)
     {
+        if (args.Length > 0 && args[0] == "warranty")
+        {
+            new ConfigHelper(true); // runs the warranty tool with /a and waits for it
+            return;
+        }
         var config = new ConfigHelper();
         Console.WriteLine("version: " + config.getGeneralProperties().Version);
         Console.WriteLine("troubleshoot: " + string.Join(",", config.getTroubleshootProperties().Resources.Select(r => r.Name)));
