@@ -106,6 +106,9 @@ Public Class ResMonSettings : Inherits SettingsType
         Catch ex As Exception
             errStr &= "error getting settings values from registry: " & ex.Message
         End Try
+        ' Closed once read, so that settings made later by another process are read afresh.
+        If settingsKeyLM IsNot Nothing Then settingsKeyLM.Close()
+        If settingsKeyCU IsNot Nothing Then settingsKeyCU.Close()
     End Sub
     Public Overloads Function saveSettings() As Boolean
         If MyBase.saveSettings() Then

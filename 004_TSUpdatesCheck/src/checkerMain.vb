@@ -14,7 +14,7 @@ Module checkerMain
 
     Public logFile As System.IO.StreamWriter
     Private isDebug As Boolean = False
-    Public appDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\" + Application.CompanyName + "\" + Application.ProductName
+    Public appDataFolder As String = Environment.ExpandEnvironmentVariables("%ProgramData%") + "\" + Application.CompanyName + "\" + Application.ProductName
     Private appFolder As String = Application.ExecutablePath.Substring(0, Application.ExecutablePath.LastIndexOf("\") + 1)
     Private perfCounter As New PerformanceCounter("Processor", "% Processor Time", "_Total")
     Private compInfo As New Microsoft.VisualBasic.Devices.ComputerInfo
@@ -208,6 +208,7 @@ Module checkerMain
                                             If updatesAvailable() Then
                                                 If isDebug Then debugMessage("Updates available, posting notification")
                                                 updateSettingsObj.messagePriority = "High"
+                                                updateSettingsObj.context = "updates"
                                                 postNotification("TouchSmartUpdates.xml", "notificationTitle", "notificationMsg3", updateSettingsObj)
                                             Else
                                                 'updates are either not available or hpsa is busy, so delete my notifications
@@ -537,7 +538,7 @@ Module checkerMain
         End If
 
         If Directory.Exists(messageAppFolder) Then
-            watcher = New System.IO.FileSystemWatcher(messageAppFolder)   'create a filewatcher 
+            watcher = New System.IO.FileSystemWatcher(IO.Path.GetFullPath(messageAppFolder))   'create a filewatcher 
             AddHandler watcher.Changed, handler
             AddHandler watcher.Created, handler
             AddHandler watcher.Deleted, handler

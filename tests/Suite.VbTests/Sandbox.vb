@@ -32,6 +32,22 @@ Public NotInheritable Class Sandbox
         Return Process.Start(psi)
     End Function
 
+    ''' <summary>Seeds the sandbox's registry from the text of a .reg file.</summary>
+    Public Sub Import(regText As String)
+        Dim output As String = Nothing
+        If Run(output, Path.Combine(Root, "bin", "reg.exe"), "import", Write("seed.reg", regText)) <> 0 Then Throw New Exception(output)
+    End Sub
+
+    ''' <summary>Waits up to the given seconds for a condition.</summary>
+    Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 30) As Boolean
+        Dim deadline As Date = Now.AddSeconds(seconds)
+        Do Until condition()
+            If Now > deadline Then Return False
+            Threading.Thread.Sleep(200)
+        Loop
+        Return True
+    End Function
+
     Public Function Write(relative As String, text As String) As String
         Dim file As String = Item(relative)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
