@@ -2,7 +2,6 @@ using System;
 using System.Xml.Serialization;
 using IXVEVO.ActiveCheckLocalMode.SharedObjects;
 using IXVEVO.ActiveCheckLocalMode.ServiceFacade;
-using IXVEVO.ActiveCheckLocalMode.Ccl;
 using System.Threading;
 
 namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
@@ -44,7 +43,7 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
             }
             else
             {
-                IXVEVO.ActiveCheckLocalMode.Ccl.LogHelper.LogErr("[   Aborted] as one IXVEVO Active Check Local Mode job already running.");
+                LogUtil.LogErr("[   Aborted] as one IXVEVO Active Check Local Mode job already running.");
             }
 
         }

@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Xml;
-using IXVEVO.ActiveCheckLocalMode.Ccl;
 using IXVEVO.ActiveCheckLocalMode.ServiceFacade;
 using IXVEVO.ActiveCheckLocalMode.SharedObjects;
 using System.Collections.Generic;
@@ -114,7 +113,7 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                 for (int idx = 0; idx < acd.ActiveCheckCycleCollection.Count && !Cancelled; idx++)
                 {
                     ActiveCheckCycle activeCheckCycle = acd.ActiveCheckCycleCollection[idx];
-                    Ccl.LogHelper.LogMsg(string.Format("[ Watching] Detect - ActiveCheckCycle Name: {0}.", activeCheckCycle.Name));
+                    LogUtil.LogMsg(string.Format("[ Watching] Detect - ActiveCheckCycle Name: {0}.", activeCheckCycle.Name));
                     // Integer division rounds down: with 3 cycles the start percentages are 0, 33
                     // and 66, and the end of the last cycle gives 100.
                     int percent = nFinishedCount * 100 / acd.ActiveCheckCycleCollection.Count;
@@ -149,7 +148,7 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                         }
                         if (!String.IsNullOrEmpty(inputINIFile))
                         {
-                            Ccl.LogHelper.LogMsg(string.Format("[ Watching]\t\t Run HPAsset with  /silent /newcycle:\"{0}\", /xmloutlite:\"{1}\".", inputINIFile, outXmllitePath));
+                            LogUtil.LogMsg(string.Format("[ Watching]\t\t Run HPAsset with  /silent /newcycle:\"{0}\", /xmloutlite:\"{1}\".", inputINIFile, outXmllitePath));
                             HPAsset.HPAssetInventory(inputINIFile, outXmllitePath);
                         }
                     }
@@ -172,7 +171,7 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                             // first so that appended issues start from an empty file.
                             BackupResultIssueResultFile(activeCheckCycle.HPDObjectRun.ResultIssueResultFile);
 
-                            Ccl.LogHelper.LogMsg(string.Format("[ Watching]\t\t Run HPDobject with  /xmlin:\"{0}\" /xmlout:\"{1}\" {2}", inputIssueListFile, resultIssueResultFile, (activeCheckCycle.HPDObjectRun.Append) ? "/append" : ""));
+                            LogUtil.LogMsg(string.Format("[ Watching]\t\t Run HPDobject with  /xmlin:\"{0}\" /xmlout:\"{1}\" {2}", inputIssueListFile, resultIssueResultFile, (activeCheckCycle.HPDObjectRun.Append) ? "/append" : ""));
                             HPDObject.HPDObjectRun(inputIssueListFile, resultIssueResultFile, activeCheckCycle.HPDObjectRun.Append);
                         }
                     }
@@ -193,12 +192,12 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
 
                 }
 
-                Ccl.LogHelper.LogMsg(string.Format("[Completed] Detect with masterConfig = {0}.", masterConfig));
+                LogUtil.LogMsg(string.Format("[Completed] Detect with masterConfig = {0}.", masterConfig));
 
             }
             catch (Exception ex)
             {
-                Ccl.LogHelper.LogMsg(string.Format("[    Fatal] Detect - failed to run detect. Reason is {0}, stack trace is {1}", ex.Message, ex.StackTrace));
+                LogUtil.LogMsg(string.Format("[    Fatal] Detect - failed to run detect. Reason is {0}, stack trace is {1}", ex.Message, ex.StackTrace));
                 error = ex;
             }
             finally
@@ -293,10 +292,8 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                     // Adding node<File/> 
                     for (int idx = 0; idx < files.Count; idx++)
                     {
-                        // Nodes from doc2 are appended to doc1 directly without ImportNode, which
-                        // XmlDocument rejects and throws on; the catch below then leaves
-                        // ExclusionData.xml unchanged.
-                        docRoot1.AppendChild(files[idx]);
+                        // Nodes of doc2 are imported into doc1 before they are appended.
+                        docRoot1.AppendChild(doc1.ImportNode(files[idx], true));
                     }
                 }
 
@@ -358,15 +355,15 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                 //Backup the generated result issue result files only once
                 if (!HPDObjResultFileBackupList.Contains(resultFileName))
                 {
-                    // A result file that does not exist yet is not recorded, so it is checked
-                    // again for the next cycle that names it.
+                    // A result file that does not exist yet is recorded too, so a later cycle that
+                    // names it appends to what this run wrote.
                     if (File.Exists(resultFileName))
                     {
                         BackupFileToTempDir(resultFileName);
                         //  Delete the leftover result issue result files, hpd will append the generated issues into this file
                         File.Delete(resultFileName);
-                        HPDObjResultFileBackupList.Add(resultFileName);
                     }
+                    HPDObjResultFileBackupList.Add(resultFileName);
                 }
             }
             catch

@@ -9,7 +9,8 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
     {
         public static string Combine(params string[] list)
         {
-            string result = "";
+            // A path that starts at the root ("/…") keeps its leading separator.
+            string result = (list != null && list.Length > 0 && list[0] != null && list[0].StartsWith("/")) ? "/" : "";
             // Splits on "\\\\" (one pair of backslashes) or "/". A single backslash stays inside a
             // segment.
             string reg = @"(\\\\)|(/)";

@@ -75,6 +75,10 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                     // A missing key makes OpenSubKey return null and the next call throw; the
                     // catch turns that into an empty result.
                     str = (string)sys.GetValue(name);
+                    // Closed at once: an open key keeps the values it read, and Cancel is written
+                    // by another domain.
+                    sys.Close();
+                    software.Close();
                 }
                 catch
                 {
@@ -142,14 +146,15 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                 {
                     // Only a 32-bit process writes through the managed API; a 64-bit process
                     // always falls through to the 32-bit view below, so both land in the same
-                    // view.
-                    if (IntPtr.Size == 4) //x86
+                    // view. Off Windows there is one view and no advapi32: the managed API writes.
+                    if (IntPtr.Size == 4 || Environment.OSVersion.Platform == PlatformID.Unix) //x86
                     {
                         RegistryKey software = hklm.OpenSubKey("SOFTWARE", true);
                         RegistryKey sys = software.CreateSubKey(subkey);
-                        // Value names are stored upper-cased, while ReadReg looks them up with the
-                        // name as given.
-                        sys.SetValue(name.ToUpper(), value);
+                        // Stored under the name as given, the name ReadReg looks it up by.
+                        sys.SetValue(name, value);
+                        sys.Close();
+                        software.Close();
                         bsucceed = true;
                     }
                 }
@@ -171,7 +176,7 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                             subRegKey = OpenSubKey(parentKey, subDirs[i], true, RegistryHelper.RegWow64Options.KEY_WOW64_32KEY);
                             parentKey = subRegKey;
                         }
-                        subRegKey.SetValue(name.ToUpper(), value);
+                        subRegKey.SetValue(name, value);
                         bsucceed = true;
                     }
                     catch
