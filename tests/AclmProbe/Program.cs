@@ -13,6 +13,7 @@ class Sink : MarshalByRefObject
     public string Job;
     public string CancelAt;
     public readonly ManualResetEvent Done = new ManualResetEvent(false);
+    private int completions;
 
     public void Progress(object sender, ACLMProgressChangedEventArgs e)
     {
@@ -27,7 +28,9 @@ class Sink : MarshalByRefObject
     public void Completed(object sender, ACLMCompletedEventArgs e)
     {
         Console.WriteLine("completed " + Job + " cancelled=" + e.Cancelled + " error=" + (e.Error == null ? "" : e.Error.Message + (e.Error.InnerException == null ? "" : ": " + e.Error.InnerException.Message)));
-        Done.Set();
+        // the combined job completes after each of its three stages, or once when a stage is cancelled or fails
+        if (++completions == (Job.StartsWith("UpdateAndDetect") ? 3 : 1) || e.Cancelled || e.Error != null)
+            Done.Set();
     }
 }
 
