@@ -91,7 +91,7 @@ namespace InstallHPSA
                     string strMsg = "IXVEVO Support Assistant is currently open. Please close the application before attempting to install it.";
                     MessageBox.Show(strMsg);
                     sbInstall.AppendLine("Error: " + strMsg);
-                    sbInstall.AppendLine("Return Code: " + strMsg);
+                    sbInstall.AppendLine("Return Code: " + exitCode.ToString());
                     return exitCode; 
                 }
 
@@ -539,7 +539,7 @@ namespace InstallHPSA
                 ProcessStartInfo startInfo = new ProcessStartInfo();
                 // net.exe is run with the service name quoted so names containing spaces work. A
                 // non-zero exit, such as for a service that is not running, is only logged.
-                startInfo.FileName = Environment.GetFolderPath(Environment.SpecialFolder.System) + "\\net.exe";
+                startInfo.FileName = Environment.GetEnvironmentVariable("windir") + "\\system32\\net.exe";
                 startInfo.Arguments = "stop \"" + strName + "\"";
                 startInfo.WindowStyle = ProcessWindowStyle.Hidden;
                 startInfo.CreateNoWindow = true;
@@ -893,7 +893,7 @@ namespace InstallHPSA
         /// </summary>
         private static string getMainAppPath()
         {
-            string location2 = Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles);
+            string location2 = Environment.GetEnvironmentVariable("programfiles");
             if (is64BitSystem())
             {
                 location2 += " (x86)";

@@ -271,7 +271,7 @@ namespace InstallHPSA
                 {
                     Process process = new Process();
                     ProcessStartInfo startInfo = new ProcessStartInfo();
-                    startInfo.FileName = resourceFile;
+                    startInfo.FileName = Path.GetFullPath(resourceFile); // a full path: Mono finds the program's own folder (its assemblies) only in one without \
                     startInfo.WindowStyle = ProcessWindowStyle.Hidden;
                     startInfo.CreateNoWindow = true;
                     process.StartInfo = startInfo;

@@ -8,7 +8,6 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Xml;
 using Microsoft.Win32;
-using ShellLib;
 
 namespace InstallHPSA
 {
@@ -670,8 +669,8 @@ namespace InstallHPSA
         {
             try
             {
-                string installPath = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles);
-                // GetFolderPath already returns "Program Files (x86)" when the process runs as
+                string installPath = System.Environment.GetEnvironmentVariable("programfiles");
+                // The programfiles variable already names "Program Files (x86)" when the process runs as
                 // 32-bit on 64-bit Windows. In that case this appends a second " (x86)".
                 if (is64BitSystem())
                     installPath = installPath + " (x86)";

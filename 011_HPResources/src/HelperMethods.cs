@@ -27,7 +27,7 @@ namespace HPResources
             try
             {
                 ProcessStartInfo processInfo = new ProcessStartInfo();
-                processInfo.FileName = path;
+                processInfo.FileName = Path.GetFullPath(path); // a full path: Mono finds the program's own folder (its assemblies) only in one without \
                 processInfo.Arguments = args;
 
                 Process process = new Process();
