@@ -18,9 +18,9 @@ namespace Suite.Tests
             Directory.CreateDirectory(sb["hphc/Tools"]);
             File.Copy(Path.Combine(Sandbox.Root, "stubs/bin/unzip.exe"), sb["hphc/Tools/unzip.exe"]);
             File.Copy(Path.Combine(Sandbox.Root, "stubs/bin/GARRIRA_utils.exe"), sb["hpsa/GARRIRA_utils.exe"]);
-            // any program does at Resources\Resource.exe: a stand-in that records its start
-            sb.Write("hpsa/Resources/Resource.exe", "#!/bin/sh\necho Resource.exe >> \"$SANDBOX/calls.log\"\n");
-            Sandbox.MakeExecutable(sb["hpsa/Resources/Resource.exe"]);
+            // 014's Resource.exe with what it needs, as the resources archive delivers it
+            foreach (string file in new[] { "Resource.exe", "Accessories.dll", "HPThermalAssistant.dll", "HPCASLresults.dll", "IWshRuntimeLibrary.dll", "System.Management.dll" })
+                File.Copy(Path.Combine(Sandbox.Bin, file), sb["hpsa/Resources/" + file]);
             string server = sb.Serve("srv");
             sb.Import($@"[HKLM\Software\MellaDor\HPActiveSupport]
 ""Path""=""{sb.Dir}/hpsa/""
@@ -42,6 +42,7 @@ namespace Suite.Tests
 
         static void ServeResources(Sandbox sb)
         {
+            Directory.CreateDirectory(sb["hpsa/Resources/Accessories"]); // the accessories page, among the resources
             sb.Write(Srv + "GARRIRA_Resources.xml", "<GARRIRA_Resources><ResourceVersion>2.0.0.0</ResourceVersion><Resource><Name>ResA</Name><Version>1.0.0.1</Version></Resource></GARRIRA_Resources>");
             sb.Zip(Srv + "ResA.cab", "resA.txt", "resource A");
             sb.Zip(Srv + "Translations/en-US/localize_en-US.cab", "localize_en-US.xml", "<localize/>");
@@ -103,7 +104,8 @@ namespace Suite.Tests
 
                 Assert.Equal("resource A", File.ReadAllText(sb["hpsa/Resources/resA.txt"]));
                 Assert.True(File.Exists(sb["hpsa/Resources/GARRIRA_Resources.xml"]));
-                Assert.Contains("Resource.exe", sb.Calls);
+                Assert.True(File.Exists(sb["hpsa/Resources/Accessories/Accessories.dll"])); // Resource.exe ran
+
             }
         }
 
