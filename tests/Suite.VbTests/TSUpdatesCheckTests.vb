@@ -53,7 +53,8 @@ Public Class TSUpdatesCheckTests
         Using sb As Sandbox = Machine()
             Dim output As String = Nothing
             Assert.Equal(0, sb.Run(output, "--forms", "TSUpdatesCheck.exe", "launchHPSA"))
-            Assert.Equal("SmartCenter.exe minimize" & vbLf & "GARRIRA.exe /L Maintain" & vbLf, sb.Calls)
+            ' both are started without waiting for them
+            Assert.True(Sandbox.WaitFor(Function() sb.Calls.Contains("SmartCenter.exe minimize" & vbLf) AndAlso sb.Calls.Contains("GARRIRA.exe /L Maintain" & vbLf)), sb.Calls)
         End Using
     End Sub
 
