@@ -128,9 +128,11 @@ namespace Suite.Tests
         {
             using (var sb = Setup())
             {
-                File.Copy("/bin/sleep", sb["GARRIRA"]);
-                Sandbox.MakeExecutable(sb["GARRIRA"]);
-                var app = Process.Start(sb["GARRIRA"], "120");
+                // a process named GARRIRA; in a short folder, as Mono names a process after its whole path when it is long
+                string folder = Directory.CreateDirectory("/tmp/ga." + System.Guid.NewGuid().ToString("N").Substring(0, 8)).FullName;
+                File.Copy("/bin/sleep", folder + "/GARRIRA");
+                Sandbox.MakeExecutable(folder + "/GARRIRA");
+                var app = Process.Start(folder + "/GARRIRA", "120");
                 try
                 {
                     // the refusal is a message box: press its OK
@@ -143,6 +145,7 @@ namespace Suite.Tests
                 finally
                 {
                     app.Kill();
+                    Directory.Delete(folder, true);
                 }
                 Assert.Equal("Error: IXVEVO Support Assistant is currently open. Please close the application before attempting to install it.\nReturn Code: 1602", Log(sb).Replace("\r", "").Trim());
                 Assert.Equal("", sb.Calls);
