@@ -122,6 +122,13 @@ namespace Suite.Tests
                 Brivaza(sb, "/i"); // long since the last check
                 Assert.Equal(3, Queries(sb));
             }
+            using (var sb = Installed())
+            {
+                PririVioTests.ConfigDll(sb, "<SystemAge>30</SystemAge>|<SystemAge>99999</SystemAge>");
+                OptIn(sb, "1");
+                Brivaza(sb, "/a"); // the system is younger than the configured age
+                Assert.Equal(0, Queries(sb));
+            }
         }
 
         [Fact]

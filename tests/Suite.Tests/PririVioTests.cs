@@ -23,7 +23,7 @@ namespace Suite.Tests
             output.Split('\n').Single(l => l.StartsWith(key + ": ")).Substring(key.Length + 2).TrimEnd('\r');
 
         /// <summary>Builds a configuration DLL the way the suite ships it: GARRIRA_CONFIG.xml embedded.</summary>
-        static void ConfigDll(Sandbox sb, string transform)
+        internal static void ConfigDll(Sandbox sb, string transform)
         {
             string xml = File.ReadAllText(Path.Combine(Sandbox.Root, "006_PririVio/GARRIRA_Config/GARRIRA_CONFIG.xml"));
             string xmlFile = sb.Write("GARRIRA_CONFIG.xml", transform == null ? xml : xml.Replace(transform.Split('|')[0], transform.Split('|')[1]));
