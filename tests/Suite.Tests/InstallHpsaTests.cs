@@ -145,6 +145,7 @@ namespace Suite.Tests
                 finally
                 {
                     app.Kill();
+                    app.WaitForExit(); // gone before the next setup looks for it
                     Directory.Delete(folder, true);
                 }
                 Assert.Equal("Error: IXVEVO Support Assistant is currently open. Please close the application before attempting to install it.\nReturn Code: 1602", Log(sb).Replace("\r", "").Trim());

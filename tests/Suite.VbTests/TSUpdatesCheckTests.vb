@@ -32,11 +32,12 @@ Public Class TSUpdatesCheckTests
         Return sb.Start("--forms", "TSUpdatesCheck.exe", "background")
     End Function
 
-    Private Shared Sub EndShell(sb As Sandbox, helper As Process)
-        For Each shell As Process In Process.GetProcessesByName("SmartCenter")
-            shell.Kill()
+    Private Shared Sub EndShell(helper As Process, shell As Process)
+        For Each running As Process In Process.GetProcessesByName("SmartCenter")
+            running.Kill()
         Next
         Assert.True(helper.WaitForExit(20000))
+        shell.WaitForExit() ' gone before the next test looks for a shell
     End Sub
 
     <Fact>
@@ -78,7 +79,7 @@ Public Class TSUpdatesCheckTests
             sb.Import("[HKCU\Software\MellaDor\TouchSmart\ResourceMonitor]" & vbLf & """memoryAlertLevel""=dword:00000064" & vbLf)
             Assert.True(Sandbox.WaitFor(Function() Text(sb(Messages & "memoryCritical.xml")).Contains("01/01/1980")))
 
-            EndShell(sb, helper)
+            EndShell(helper, shell)
         End Using
     End Sub
 
@@ -97,14 +98,14 @@ Public Class TSUpdatesCheckTests
             Threading.Thread.Sleep(2000) ' the replies watcher misses what comes in its first moments under Mono
             Dim reply As String = sb.Write(Messages & "00000000-0000-0000-0000-000000000001/reply.xml", "<Message UserResponse=""Deleted"" Context=""optIn"" />")
             Assert.True(Sandbox.WaitFor(Function() Not IO.File.Exists(reply)))
-            EndShell(sb, helper)
+            EndShell(helper, shell)
 
             ' answered: the next run posts no opt-in notice
             IO.File.Delete(sb(Messages & "updatesOptIn.xml"))
             helper = Background(sb, shell)
             Assert.True(Sandbox.WaitFor(Function() IO.File.Exists(sb(Messages & "memoryCritical.xml"))))
             Assert.False(IO.File.Exists(sb(Messages & "updatesOptIn.xml")))
-            EndShell(sb, helper)
+            EndShell(helper, shell)
         End Using
     End Sub
 
