@@ -95,8 +95,10 @@ Public Class TSUpdatesCheckTests
             Assert.Contains("Context=""optIn""", notice)
             Assert.False(IO.File.Exists(sb(Messages & "TouchSmartUpdates.xml")))
 
-            Threading.Thread.Sleep(2000) ' the replies watcher misses what comes in its first moments under Mono
-            Dim reply As String = sb.Write(Messages & "00000000-0000-0000-0000-000000000001/reply.xml", "<Message UserResponse=""Deleted"" Context=""optIn"" />")
+            ' the shell's reply: the file is made, then written; the helper acts when it changes
+            Dim reply As String = sb.Write(Messages & "00000000-0000-0000-0000-000000000001/reply.xml", "")
+            Threading.Thread.Sleep(2000)
+            IO.File.WriteAllText(reply, "<Message UserResponse=""Deleted"" Context=""optIn"" />")
             Assert.True(Sandbox.WaitFor(Function() Not IO.File.Exists(reply)))
             EndShell(helper, shell)
 
