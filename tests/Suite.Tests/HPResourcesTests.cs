@@ -61,7 +61,7 @@ namespace Suite.Tests
                 sb.Zip(Srv + "images/imgA.cab", "imgA.png", "image");
                 sb.Zip(Srv + "Translations/en-US/localize_en-US.cab", "localize_en-US.xml", "<localize/>");
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.Equal("topic", File.ReadAllText(sb["Windows/Help/OEM/en-US/topicA.htm"]));
                 Assert.True(File.Exists(sb["Windows/Help/OEM/en-US/esc.htm"]));
@@ -85,7 +85,7 @@ namespace Suite.Tests
                 sb.Write(Srv + "GARRIRA_Disc.xml", "<GARRIRA_Disc><DiscVersion>2.0.0.0</DiscVersion><Disclaimer><Name>DiscA</Name><Version>1.0.0.1</Version></Disclaimer></GARRIRA_Disc>");
                 sb.Zip(Srv + "DiscA.cab", "discA.txt", "disclaimer");
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.Equal("disclaimer", File.ReadAllText(sb["hpsa/Resources/Disc/discA.txt"]));
                 Assert.Contains("<DiscVersion>2.0.0.0</DiscVersion>", File.ReadAllText(sb["hpsa/Resources/Disc/GARRIRA_Disc.xml"]));
@@ -100,7 +100,7 @@ namespace Suite.Tests
             {
                 ServeResources(sb);
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.Equal("resource A", File.ReadAllText(sb["hpsa/Resources/resA.txt"]));
                 Assert.True(File.Exists(sb["hpsa/Resources/GARRIRA_Resources.xml"]));
@@ -116,7 +116,7 @@ namespace Suite.Tests
             {
                 ServeResources(sb);
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.True(File.Exists(sb["hpsa/Resources/Translations/en-US/localize_en-US.xml"]));
                 Assert.Equal("config", File.ReadAllText(sb["hpsa/Resources/GARRIRA_Config.dll"]));
@@ -134,7 +134,7 @@ namespace Suite.Tests
                 sb.Write(Srv + "GARRIRA_Warranty.xml", "<GARRIRA_Warranty><WarrantyVersion>2.0.0.0</WarrantyVersion></GARRIRA_Warranty>");
                 sb.Zip(Srv + "BRIVAZA.cab", "BRIVAZA.exe", "tool");
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.Equal("tool", File.ReadAllText(sb["hpsa/Warranty/BRIVAZA.exe"]));
                 Assert.Equal("2.0.0.0", sb.Reg(@"HKLM\Software\MellaDor\HPActiveSupport\GARRIRA", "WarrantyVersion"));
@@ -150,7 +150,7 @@ namespace Suite.Tests
                 sb.Write(Srv + "GARRIRA_Warranty.xml", "<GARRIRA_Warranty><WarrantyVersion>2.0.0.0</WarrantyVersion></GARRIRA_Warranty>");
                 sb.Zip(Srv + "BRIVAZA.cab", "BRIVAZA.exe", "tool");
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.False(File.Exists(sb["hpsa/Resources/resA.txt"]));
                 Assert.False(File.Exists(sb["hpsa/Warranty/BRIVAZA.exe"]));
@@ -166,7 +166,7 @@ namespace Suite.Tests
                 ServeResources(sb);
                 sb.Write("unsigned", "ResA.cab\n");
 
-                Assert.Equal(0, sb.Run("HPResources.exe").Code);
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
 
                 Assert.False(File.Exists(sb["hpsa/Resources/resA.txt"]));
                 Assert.True(File.Exists(sb["hpsa/Resources/GARRIRA_Config.dll"]));
