@@ -53,7 +53,7 @@ namespace Suite.Tests
                 var run = Install(sb, "/s");
 
                 Assert.Equal(0, run.Code);
-                Assert.Equal("0", run.Output.Trim());
+                Assert.Equal("0", run.Output.Trim().Split('\n').Last()); // Mono may say first that it could not set the X locale modifiers
                 Assert.Equal(new[] { "net.exe", "net.exe", "msiinstaller.exe", "taskkill.exe", "GARRIRA_utils.exe", "vcredist_x86", "regsvr32.exe", "msiexec.exe", "install.cmd", "regsvr32.exe", "HPHASUtil.exe" }, Calls(sb));
                 Assert.Contains("msiinstaller.exe /s\n", sb.Calls); // the switches go on to the package
                 Assert.Contains("GARRIRA_utils.exe /SetFirstBootTask True False", sb.Calls);
@@ -96,7 +96,7 @@ namespace Suite.Tests
                 Installed(sb, "6.2.0.0");
                 var run = Install(sb, "/s");
                 Assert.Equal(3010 & 0xff, run.Code);
-                Assert.Equal("3010", run.Output.Trim());
+                Assert.Equal("3010", run.Output.Trim().Split('\n').Last());
                 Assert.DoesNotContain("GARRIRATaskbar.dll", sb.Calls);
             }
             using (var sb = Setup()) // the same tray version ships: the installed tray is kept
