@@ -38,7 +38,8 @@ Public Class ShortcutCreatorTests
     End Sub
 
     Private Shared Function Read(sb As Sandbox, relative As String, text As String) As ResourceFileFormat
-        Return New ResourceFileFormat(sb.Write(relative, text).Replace("/", "\"))
+        sb.Write(relative, text) ' only the test's own folders are split by "\", so where the sandbox lies cannot give a locale
+        Return New ResourceFileFormat(sb.Dir & "\" & relative.Replace("/", "\"))
     End Function
 
     Private Shared Function Entries(f As ResourceFileFormat) As String()
