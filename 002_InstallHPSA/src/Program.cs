@@ -870,6 +870,7 @@ namespace InstallHPSA
             {
                 RegistryKey myKey = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport");
                 object appVersion = myKey.GetValue("Version", "0.0.0.0");
+                myKey.Close();
                 return (string)appVersion;
             }
             catch
@@ -885,6 +886,7 @@ namespace InstallHPSA
         {
             RegistryKey myKey = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC");
             object appPath = myKey.GetValue("Path");
+            myKey.Close();
             return (string)appPath;
         }
         /// <summary>
@@ -904,6 +906,7 @@ namespace InstallHPSA
         {
             RegistryKey myKey = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport");
             object appPath = myKey.GetValue("Path");
+            myKey.Close();
             return (string)appPath;
         }
         /// <summary>

@@ -89,6 +89,27 @@ namespace Suite.Tests
         }
 
         [Fact]
+        public void AnUpgradeFromFourRestoresOnlyInstallAndSendAndUsesThePackagesHealthCheckFolder()
+        {
+            using (var sb = Setup())
+            {
+                Installed(sb, "4.5.0.0");
+                // the old uninstaller clears the schedule
+                File.Delete(sb["setup/UninstallHPSA.exe"]);
+                sb.Write("setup/UninstallHPSA.exe", $"#!/bin/sh\nmono '{Sandbox.Bin}/reg.exe' delete '{Product}\\HPHC' /v Frequency /f\nmono '{Sandbox.Bin}/reg.exe' delete '{Product}\\HPHC' /v RunTime /f\n");
+                Sandbox.MakeExecutable(sb["setup/UninstallHPSA.exe"]);
+
+                Assert.Equal(0, Install(sb, "/s").Code);
+
+                Assert.Null(sb.Reg(Product + @"\HPHC", "Frequency"));
+                Assert.Null(sb.Reg(Product + @"\HPHC", "RunTime"));
+                Assert.Equal("Yes", sb.Reg(Product + @"\HPHC", "Send"));
+                Assert.Equal(sb.Dir + "/Program Files/MellaDor/IXVEVO Health Check/", sb.Reg(Product + @"\HPHC", "Path"));
+                Assert.True(File.Exists(sb["Program Files/MellaDor/IXVEVO Health Check/tools/asl.txt"]));
+            }
+        }
+
+        [Fact]
         public void AnUpgradeFromSixOrLaterAsksForARestart()
         {
             using (var sb = Setup())
