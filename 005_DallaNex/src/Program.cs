@@ -31,6 +31,8 @@ namespace DallaNex
                 initializeCommunication("DallaNex");
                 initializeTimer();
                 int exitCode = deleteTemp();
+                if (cancelled)
+                    cancel();
                 sendResult(exitCode);
                 Environment.Exit(exitCode);
             }
@@ -63,6 +65,8 @@ namespace DallaNex
             {
                 foreach (FileInfo file in directoryInfo.GetFiles())
                 {
+                    if (cancelled)
+                        return;
                     // Each file is tried separately, so a locked or protected file is skipped
                     // without stopping the rest.
                     try
@@ -74,6 +78,8 @@ namespace DallaNex
                 // Only files are deleted; the subfolders themselves are emptied but left in place.
                 foreach (DirectoryInfo subfolder in directoryInfo.GetDirectories())
                 {
+                    if (cancelled)
+                        return;
                     emptyFolder(subfolder);
                 }
             }
@@ -218,9 +224,8 @@ namespace DallaNex
             // exit handler call StopComplete before it closes the connection.
             Program.resultSent = true;
             Program.cancelled = true;
-            // This exits with code 0, so a stopped run ends the same way as a successful one and
-            // no result is sent.
-            Program.cancel();
+            // The deletion then stops and Main calls cancel(), which exits with code 0, so a
+            // stopped run ends the same way as a successful one and no result is sent.
         }
     }
 }

@@ -34,6 +34,7 @@ namespace HPDeleteFFTemp
                 initializeCommunication("HPDeleteFFTemp");
                 initializeTimer();
                 int r = deleteTempInternetFirefox();
+                if (cancelled) { cancel(); }
                 sendResult(r);
                 Environment.Exit(r);
             }
@@ -112,6 +113,7 @@ namespace HPDeleteFFTemp
                 // themselves are kept, only their contents are removed.
                 foreach (FileInfo file in directoryInfo.GetFiles())
                 {
+                    if (cancelled) { return; }
                     try
                     {
                         file.Delete();
@@ -123,6 +125,7 @@ namespace HPDeleteFFTemp
                 }
                 foreach (DirectoryInfo subfolder in directoryInfo.GetDirectories())
                 {
+                    if (cancelled) { return; }
                     emptyFolder(subfolder);
                 }
             }
@@ -288,9 +291,9 @@ namespace HPDeleteFFTemp
         public void Stop()
         {
             // Setting resultSent first keeps the progress timer from sending more progress once a
-            // stop is requested, and cancelled tells the exit handler to confirm the stop.
+            // stop is requested, and cancelled stops the deletion, makes Main call cancel() and
+            // tells the exit handler to confirm the stop.
             Program.resultSent = true; Program.cancelled = true;
-            Program.cancel();
         }
     }
 }
