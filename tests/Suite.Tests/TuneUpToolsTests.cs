@@ -6,6 +6,8 @@ namespace Suite.Tests
     /// <summary>005 DallaNex and 010 HPDeleteFFTemp: the tune-up tools and their report to the host.</summary>
     public class TuneUpToolsTests
     {
+        const string Lad = "Users/user/AppData/Local/"; // the user's LocalAppData, which the start gives as the logon's LOCALAPPDATA
+
         static string HostLog(Sandbox sb) => File.ReadAllText(sb["host.log"]).Replace("\r", "");
 
         [Fact]
@@ -45,16 +47,16 @@ namespace Suite.Tests
         {
             using (var sb = new Sandbox())
             {
-                sb.Write("lad/Mozilla/Firefox/Profiles/a.default/Cache/f1", "1");
-                sb.Write("lad/Mozilla/Firefox/Profiles/a.default/Cache/x/f2", "2");
-                sb.Write("lad/Mozilla/Firefox/Profiles/b.work/Cache/f3", "3");
-                sb.Write("lad/Mozilla/Firefox/Profiles/b.work/prefs.js", "keep");
-                sb.Import($"[HKCU\\Volatile Environment]\n\"LOCALAPPDATA\"=\"{sb.Dir}/lad\"\n[HKLM\\Software\\MellaDor\\HPActiveSupport\\HPHC]\n\"Lang\"=\"en-US\"\n");
+                sb.Write(Lad + "Mozilla/Firefox/Profiles/a.default/Cache/f1", "1");
+                sb.Write(Lad + "Mozilla/Firefox/Profiles/a.default/Cache/x/f2", "2");
+                sb.Write(Lad + "Mozilla/Firefox/Profiles/b.work/Cache/f3", "3");
+                sb.Write(Lad + "Mozilla/Firefox/Profiles/b.work/prefs.js", "keep");
+                sb.Import("[HKLM\\Software\\MellaDor\\HPActiveSupport\\HPHC]\n\"Lang\"=\"en-US\"\n");
 
                 Assert.Equal(0, sb.Run("HPDeleteFFTemp.exe").Code);
 
-                Assert.Equal(new[] { sb["lad/Mozilla/Firefox/Profiles/b.work/prefs.js"] }, Directory.GetFiles(sb["lad"], "*", SearchOption.AllDirectories));
-                Assert.True(Directory.Exists(sb["lad/Mozilla/Firefox/Profiles/a.default/Cache/x"]));
+                Assert.Equal(new[] { sb[Lad + "Mozilla/Firefox/Profiles/b.work/prefs.js"] }, Directory.GetFiles(sb[Lad], "*", SearchOption.AllDirectories));
+                Assert.True(Directory.Exists(sb[Lad + "Mozilla/Firefox/Profiles/a.default/Cache/x"]));
                 Assert.Contains("SendResult 0 Success \"The Firefox cache was emptied.\"", HostLog(sb));
             }
         }
