@@ -527,10 +527,15 @@ namespace PririVio
             for (int i = 0; i < myFileInfo.Length; i++)
             {
                 // Old numbered copies are deleted here; a copy still loaded by this or another
-                // process fails to delete and is returned, so its number stays reserved. The plain
+                // process is kept and returned, so its number stays reserved. The plain
                 // "GARRIRA_Config.dll" is never touched.
                 if (myFileInfo[i].Name.IndexOf("GARRIRA_Config") != -1 && !myFileInfo[i].Name.Equals("GARRIRA_Config.dll"))
                 {
+                    if (isLoaded(myFileInfo[i].FullName))
+                    {
+                        lockedFiles.Add(myFileInfo[i].Name);
+                        continue;
+                    }
                     //try to delete
                     try
                     {
@@ -550,6 +555,19 @@ namespace PririVio
             return lockedFiles;
 
 
+        }
+
+        /// <summary>
+        /// True for a copy that this process has loaded, which Windows would refuse to delete.
+        /// </summary>
+        internal Boolean isLoaded(String file)
+        {
+            foreach (Assembly loadedAssembly in AppDomain.CurrentDomain.GetAssemblies())
+            {
+                if (!loadedAssembly.IsDynamic && Path.GetFullPath(loadedAssembly.Location) == Path.GetFullPath(file))
+                    return true;
+            }
+            return false;
         }
 
         /// <summary>
@@ -585,6 +603,11 @@ namespace PririVio
                 // "ConfigLogicLibrary.dll" is kept.
                 if (myFileInfo[i].Name.IndexOf("ConfigLogicLibrary") != -1 && !myFileInfo[i].Name.Equals("ConfigLogicLibrary.dll"))
                 {
+                    if (isLoaded(myFileInfo[i].FullName))
+                    {
+                        lockedFiles.Add(myFileInfo[i].Name);
+                        continue;
+                    }
                     //try to delete
                     try
                     {

@@ -2,7 +2,8 @@ using System;
 using System.Linq;
 using PririVio;
 
-// With "warranty": makes a ConfigHelper(true), which runs the warranty tool. Otherwise prints, one "key: values" line each, what a new ConfigHelper (as PelroNo makes it) and ContactHelper answer.
+// With "warranty": makes a ConfigHelper(true), which runs the warranty tool. With "reload NEW INSTALLED": prints the
+// version a ConfigHelper answers, puts NEW in place of INSTALLED, sets Reload and prints what a second one answers. Otherwise prints, one "key: values" line each, what a new ConfigHelper (as PelroNo makes it) and ContactHelper answer.
 static class Program
 {
     static void Main(string[] args)
@@ -10,6 +11,14 @@ static class Program
         if (args.Length > 0 && args[0] == "warranty")
         {
             new ConfigHelper(true); // runs the warranty tool with /a and waits for it
+            return;
+        }
+        if (args.Length > 0 && args[0] == "reload")
+        {
+            Console.WriteLine("version: " + new ConfigHelper().getGeneralProperties().Version);
+            System.IO.File.Copy(args[1], args[2], true);
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\MellaDor\HPActiveSupport\GARRIRA").SetValue("Reload", "1");
+            Console.WriteLine("reloaded: " + new ConfigHelper().getGeneralProperties().Version);
             return;
         }
         var config = new ConfigHelper();

@@ -93,6 +93,17 @@ namespace Suite.Tests
                 Assert.Equal("2.0", Answer(sb.Run(Probe).Output, "version"));
                 Assert.Equal("0", sb.Reg(@"HKCU\Software\MellaDor\HPActiveSupport\GARRIRA", "Reload"));
             }
+            using (var sb = Installed()) // in one process: the loaded copy keeps its number, the new one takes the next
+            {
+                ConfigDll(sb, "<ConfigVersion>1.0</ConfigVersion>|<ConfigVersion>2.0</ConfigVersion>");
+                File.Move(sb[App + "Resources/GARRIRA_Config.dll"], sb["new.dll"]);
+                File.Copy(Path.Combine(Sandbox.Bin, "GARRIRA_Config.dll"), sb[App + "Resources/GARRIRA_Config.dll"]);
+
+                var run = sb.Run(Probe, "reload", sb["new.dll"], sb[App + "Resources/GARRIRA_Config.dll"]);
+
+                Assert.Equal("1.0", Answer(run.Output, "version"));
+                Assert.Equal("2.0", Answer(run.Output, "reloaded"));
+            }
         }
 
         [Fact]
