@@ -13,6 +13,7 @@ Imports System.Security.Permissions
 Module checkerMain
 
     Public logFile As System.IO.StreamWriter
+    Private ReadOnly logLock As New Object
     Private isDebug As Boolean = False
     Public appDataFolder As String = Environment.ExpandEnvironmentVariables("%ProgramData%") + "\" + Application.CompanyName + "\" + Application.ProductName
     Private appFolder As String = Application.ExecutablePath.Substring(0, Application.ExecutablePath.LastIndexOf("\") + 1)
@@ -914,25 +915,28 @@ Module checkerMain
         'first popup the message if we are so asked
         If popup Then MsgBox(msg, MsgBoxStyle.Exclamation)
 
-        'if the logfile is not open then open it, and show a popup if we are unable to
-        If logFile Is Nothing Then
-            'create the log file if it does not exist
+        'one message at a time: the main loop, the reply watchers and the registry monitor all log
+        SyncLock logLock
+            'if the logfile is not open then open it, and show a popup if we are unable to
+            If logFile Is Nothing Then
+                'create the log file if it does not exist
 
-            Try
-                Dim logsFolder = appDataFolder + "\logs"
-                If Not Directory.Exists(logsFolder) Then Directory.CreateDirectory(logsFolder)
-                ' The log is opened in append mode and closed after every line, so no handle stays
-                ' open between messages. If opening fails, a dialog is shown and the line is lost.
-                logFile = New System.IO.StreamWriter(logsFolder + "\TSUpdatesCheck.log", True)
-            Catch ex As Exception
-                MsgBox("Unable to create log file : " + ex.Message, MsgBoxStyle.Exclamation)
-                Exit Sub
-            End Try
-        End If
+                Try
+                    Dim logsFolder = appDataFolder + "\logs"
+                    If Not Directory.Exists(logsFolder) Then Directory.CreateDirectory(logsFolder)
+                    ' The log is opened in append mode and closed after every line, so no handle stays
+                    ' open between messages. If opening fails, a dialog is shown and the line is lost.
+                    logFile = New System.IO.StreamWriter(logsFolder + "\TSUpdatesCheck.log", True)
+                Catch ex As Exception
+                    MsgBox("Unable to create log file : " + ex.Message, MsgBoxStyle.Exclamation)
+                    Exit Sub
+                End Try
+            End If
 
-        logFile.WriteLine(Now + ": " + msg)
-        logFile.Close()
-        logFile = Nothing
+            logFile.WriteLine(Now + ": " + msg)
+            logFile.Close()
+            logFile = Nothing
+        End SyncLock
     End Sub
 
     Private Function getLocalizedEntry(ByVal id As String) As String
