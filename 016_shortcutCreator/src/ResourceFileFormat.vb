@@ -171,11 +171,14 @@ Public Class ResourceFileFormat
                 End If
 
                 ' The resource name is always "appName", and each entry's Key attribute (an LCID)
-                ' supplies the locale instead of the locale found from the path.
+                ' supplies the locale instead of the locale found from the path; an unknown LCID
+                ' falls back like any unknown locale.
                 If rootNode.Name = "AppManagementSetting" Then
                     type = fileFormatType.TSRegXML
                     For Each appDataSource As XmlNode In rootNode.SelectNodes("AppDataSource/LocalizedDisplayNames/Entries/Entry")
-                        resources.Add(New locResource("appName", appDataSource.Attributes.GetNamedItem("Value").Value, localeLookupXmlDoc.DocumentElement.SelectSingleNode("lookup[lcid='" & appDataSource.Attributes.GetNamedItem("Key").Value & "']/fiveLetter").InnerText))
+                        Dim key As String = appDataSource.Attributes.GetNamedItem("Key").Value
+                        Dim fiveLetter As XmlNode = If(localeLookupXmlDoc.DocumentElement Is Nothing, Nothing, localeLookupXmlDoc.DocumentElement.SelectSingleNode("lookup[lcid='" & key & "']/fiveLetter"))
+                        resources.Add(New locResource("appName", appDataSource.Attributes.GetNamedItem("Value").Value, If(fiveLetter Is Nothing, key, fiveLetter.InnerText)))
                     Next
                     Return
                 End If

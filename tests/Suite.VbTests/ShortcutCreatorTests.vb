@@ -69,10 +69,10 @@ Public Class ShortcutCreatorTests
             Assert.Equal(ResourceFileFormat.fileFormatType.LocaleXAML, f.type)
             Assert.Equal({"appName|nl-NL|1043|Hallo NL"}, Entries(f))
 
-            ' TSRegXML: each entry's Key is its LCID; with no locale in the path, English is assumed
-            f = Read(sb, "lang/tsreg.xml", "<AppManagementSetting><AppDataSource ApplicationName=""TS""><LocalizedDisplayNames><Entries><Entry Key=""1033"" Value=""TS Docs"" /><Entry Key=""1036"" Value=""TS Documents"" /></Entries></LocalizedDisplayNames></AppDataSource></AppManagementSetting>")
+            ' TSRegXML: each entry's Key is its LCID, an unknown one falls back; with no locale in the path, English is assumed
+            f = Read(sb, "lang/tsreg.xml", "<AppManagementSetting><AppDataSource ApplicationName=""TS""><LocalizedDisplayNames><Entries><Entry Key=""1033"" Value=""TS Docs"" /><Entry Key=""9999"" Value=""TS ?"" /><Entry Key=""1036"" Value=""TS Documents"" /></Entries></LocalizedDisplayNames></AppDataSource></AppManagementSetting>")
             Assert.Equal(ResourceFileFormat.fileFormatType.TSRegXML, f.type)
-            Assert.Equal({"appName|en-US|1033|TS Docs", "appName|fr-FR|1036|TS Documents"}, Entries(f))
+            Assert.Equal({"appName|en-US|1033|TS Docs", "appName|xx-XX|9|TS ?", "appName|fr-FR|1036|TS Documents"}, Entries(f))
             Assert.Equal("en-us", f.locale)
         End Using
     End Sub
