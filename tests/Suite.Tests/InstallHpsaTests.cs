@@ -65,6 +65,7 @@ namespace Suite.Tests
                 Assert.True(File.Exists(sb["Program Files/MellaDor/IXVEVO Health Check/tools/asl.txt"]));
                 Assert.True(File.Exists(sb[App + "Resources/Accessories/Accessories.dll"])); // Resource.exe ran
                 Assert.False(File.Exists(sb["Temp/upgrade.txt"]));
+                Assert.False(File.Exists(sb["Windows/Help/OEM/init.txt"])); // the rights check cleans up after itself
             }
         }
 
