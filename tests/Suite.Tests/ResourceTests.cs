@@ -7,7 +7,7 @@ namespace Suite.Tests
     public class ResourceTests
     {
         const string Flag = "hpsa/Resources/HPThermalAssistant/HPThermalAssistant.dll";
-        const string Shortcut = "start/HP/HP CoolSense.lnk";
+        const string Shortcut = "ProgramData/Microsoft/Windows/Start Menu/Programs/HP/HP CoolSense.lnk"; // the machine's Common Programs
 
         static Sandbox Machine(string coolSensePath = "", string casl = "e_OK", string product = "HP Pavilion dv6 (XYZ)")
         {
@@ -17,8 +17,6 @@ namespace Suite.Tests
             sb.Write("machine.ini", $"[Win32_ComputerSystemProduct]\nName={product}\n[hpCasl]\nDiags.ThermalControl={casl}\n");
             sb.Import($@"[HKLM\Software\MellaDor\HPActiveSupport]
 ""Path""=""{sb.Dir}/hpsa/""
-[HKLM\SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders]
-""Common Programs""=""{sb.Dir}/start""
 [HKLM\Software\Microsoft\Assistance\Client\1.0\Namespaces\OEM]
 ""logging""=""true""
 [HKLM\Software\MellaDor\HP CoolSense]
