@@ -1,7 +1,8 @@
 /* Stand-in for shell32.dll's SHSetLocalizedName (mapped with <dllmap> in the program's .config):
  * writes the shell's localized-name entry, desktop.ini, as Windows would: for a file, in its folder,
  * [LocalizedFileNames] <name>=@<dll>,-<id>; for a folder, in it, [.ShellClassInfo]
- * LocalizedResourceName=@<dll>,-<id>. Strings arrive as UTF-8 (Mono's marshalling of VB's Declare). */
+ * LocalizedResourceName=@<dll>,-<id>. A path may be given with \ (mapped to /). Strings arrive as UTF-8
+ * (Mono's marshalling of VB's Declare). */
 #include <stdio.h>
 #include <string.h>
 #include <sys/stat.h>
@@ -12,9 +13,14 @@ int SHSetLocalizedName(const char *path, const char *dll, int id)
     const char *name;
     struct stat st;
     FILE *f;
-    if (path == NULL || dll == NULL || stat(path, &st) != 0)
+    char *c;
+    if (path == NULL || dll == NULL)
         return 0x80070002; /* file not found */
     snprintf(folder, sizeof folder, "%s", path);
+    for (c = folder; *c; c++)
+        if (*c == '\\') *c = '/'; /* a Windows path */
+    if (stat(folder, &st) != 0)
+        return 0x80070002;
     if (S_ISDIR(st.st_mode)) {
         snprintf(ini, sizeof ini, "%s/desktop.ini", folder);
         snprintf(entry, sizeof entry, "[.ShellClassInfo]\r\nLocalizedResourceName=@%s,-%d\r\n", dll, id);

@@ -12,7 +12,9 @@ Public Class ShortcutCreatorTests
             Dim dll As String = sb.Write("out/eDocsResources.dll", New String("x"c, 500)) ' a longer old file
             Dim output As String = Nothing
 
-            Assert.True(sb.Run(output, "shortcutCreator.exe", xml, dll, lnk, "102") = 0, output)
+            Dim windows As Func(Of String, String) = Function(p) sb.Dir & p.Substring(sb.Dir.Length).Replace("/", "\") ' given as on Windows
+
+            Assert.True(sb.Run(output, "shortcutCreator.exe", windows(xml), windows(dll), windows(lnk), "102") = 0, output)
 
             Assert.Contains("Creating shortcut for en-US LCID=1033", output)
             Assert.Contains("Creating shortcut for fr-FR LCID=1036", output)
@@ -20,7 +22,7 @@ Public Class ShortcutCreatorTests
             Assert.Equal(New String() {"102" & vbTab & "1033" & vbTab & "Electronic Documents", "102" & vbTab & "1036" & vbTab & "Documents electroniques", "102" & vbTab & "1031" & vbTab & "Elektronische Dokumente"},
                          IO.File.ReadAllLines(dll & ".strings"))
             Assert.Equal(64, New FileInfo(dll).Length) ' the template, without the old file's tail
-            Assert.Contains("eDocs.lnk=@" & dll & ",-102", IO.File.ReadAllText(sb("sc/desktop.ini")))
+            Assert.Contains("eDocs.lnk=@" & windows(dll) & ",-102", IO.File.ReadAllText(sb("sc/desktop.ini")))
             Dim calls As String() = sb.Calls.Split(New Char() {vbLf(0)}, StringSplitOptions.RemoveEmptyEntries)
             Assert.StartsWith("regsvr32.exe /s ", calls(0))
             Assert.StartsWith("regsvr32.exe /u /s ", calls(1))
