@@ -7,14 +7,12 @@ Public Class ShortcutCreatorTests
     <Fact>
     Public Sub LocalizesAShortcutName()
         Using sb As New Sandbox()
-            Dim xml As String = sb.Write("lang/locres.xml", "<root><en-us><appName>Electronic Documents</appName></en-us><fr-fr><appName>Documents electroniques</appName></fr-fr><de><appName>Elektronische Dokumente</appName></de></root>")
-            Dim lnk As String = sb.Write("sc/eDocs.lnk", "")
+            sb.Write("lang/locres.xml", "<root><en-us><appName>Electronic Documents</appName></en-us><fr-fr><appName>Documents electroniques</appName></fr-fr><de><appName>Elektronische Dokumente</appName></de></root>")
+            sb.Write("sc/eDocs.lnk", "")
             Dim dll As String = sb.Write("out/eDocsResources.dll", New String("x"c, 500)) ' a longer old file
             Dim output As String = Nothing
 
-            Dim windows As Func(Of String, String) = Function(p) sb.Dir & p.Substring(sb.Dir.Length).Replace("/", "\") ' given as on Windows
-
-            Assert.True(sb.Run(output, "shortcutCreator.exe", windows(xml), windows(dll), windows(lnk), "102") = 0, output)
+            Assert.True(sb.Run(output, "shortcutCreator.exe", WindowsPath(sb, "lang/locres.xml"), WindowsPath(sb, "out/eDocsResources.dll"), WindowsPath(sb, "sc/eDocs.lnk"), "102") = 0, output)
 
             Assert.Contains("Creating shortcut for en-US LCID=1033", output)
             Assert.Contains("Creating shortcut for fr-FR LCID=1036", output)
@@ -22,7 +20,7 @@ Public Class ShortcutCreatorTests
             Assert.Equal(New String() {"102" & vbTab & "1033" & vbTab & "Electronic Documents", "102" & vbTab & "1036" & vbTab & "Documents electroniques", "102" & vbTab & "1031" & vbTab & "Elektronische Dokumente"},
                          IO.File.ReadAllLines(dll & ".strings"))
             Assert.Equal(64, New FileInfo(dll).Length) ' the template, without the old file's tail
-            Assert.Contains("eDocs.lnk=@" & windows(dll) & ",-102", IO.File.ReadAllText(sb("sc/desktop.ini")))
+            Assert.Contains("eDocs.lnk=@" & WindowsPath(sb, "out/eDocsResources.dll") & ",-102", IO.File.ReadAllText(sb("sc/desktop.ini")))
             Dim calls As String() = sb.Calls.Split(New Char() {vbLf(0)}, StringSplitOptions.RemoveEmptyEntries)
             Assert.StartsWith("regsvr32.exe /s ", calls(0))
             Assert.StartsWith("regsvr32.exe /u /s ", calls(1))
@@ -39,9 +37,14 @@ Public Class ShortcutCreatorTests
         End Using
     End Sub
 
+    ''' <summary>A sandbox file's path as on Windows; only the test's own folders are split by "\", so where the sandbox lies cannot give a locale.</summary>
+    Private Shared Function WindowsPath(sb As Sandbox, relative As String) As String
+        Return sb.Dir & "\" & relative.Replace("/", "\")
+    End Function
+
     Private Shared Function Read(sb As Sandbox, relative As String, text As String) As ResourceFileFormat
-        sb.Write(relative, text) ' only the test's own folders are split by "\", so where the sandbox lies cannot give a locale
-        Return New ResourceFileFormat(sb.Dir & "\" & relative.Replace("/", "\"))
+        sb.Write(relative, text)
+        Return New ResourceFileFormat(WindowsPath(sb, relative))
     End Function
 
     Private Shared Function Entries(f As ResourceFileFormat) As String()
