@@ -26,7 +26,7 @@ Public NotInheritable Class Sandbox
     End Function
 
     Public Function Start(program As String, ParamArray args As String()) As Process
-        Dim psi As New ProcessStartInfo("bash") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim psi As New ProcessStartInfo("bash") With {.UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
         psi.Arguments = String.Join(" ", Array.ConvertAll(New String() {Path.Combine(Root, "stubs", "start"), program}.Concat(args).ToArray(), AddressOf Quote))
         psi.EnvironmentVariables("SANDBOX") = Dir
         Return Process.Start(psi)

@@ -7,7 +7,7 @@ Public Class ShortcutCreatorTests
     <Fact>
     Public Sub LocalizesAShortcutName()
         Using sb As New Sandbox()
-            sb.Write("lang/locres.xml", "<root><en-us><appName>Electronic Documents</appName></en-us><fr-fr><appName>Documents electroniques</appName></fr-fr><de><appName>Elektronische Dokumente</appName></de></root>")
+            sb.Write("lang/locres.xml", "<root><en-us><appName>Electronic Documents</appName></en-us><fr-fr><appName>Documents électroniques</appName></fr-fr><de><appName>Elektronische Dokumente</appName></de></root>")
             sb.Write("sc/eDocs.lnk", "")
             Dim dll As String = sb.Write("out/eDocsResources.dll", New String("x"c, 500)) ' a longer old file
             Dim output As String = Nothing
@@ -15,9 +15,9 @@ Public Class ShortcutCreatorTests
             Assert.True(sb.Run(output, "shortcutCreator.exe", WindowsPath(sb, "lang/locres.xml"), WindowsPath(sb, "out/eDocsResources.dll"), WindowsPath(sb, "sc/eDocs.lnk"), "102") = 0, output)
 
             Assert.Contains("Creating shortcut for en-US LCID=1033", output)
-            Assert.Contains("Creating shortcut for fr-FR LCID=1036", output)
+            Assert.Contains("Creating shortcut for fr-FR LCID=1036 name=Documents électroniques", output) ' printed as written, also where the shell's locale is C
             Assert.Contains("Creating shortcut for de-DE LCID=1031", output)
-            Assert.Equal(New String() {"102" & vbTab & "1033" & vbTab & "Electronic Documents", "102" & vbTab & "1036" & vbTab & "Documents electroniques", "102" & vbTab & "1031" & vbTab & "Elektronische Dokumente"},
+            Assert.Equal(New String() {"102" & vbTab & "1033" & vbTab & "Electronic Documents", "102" & vbTab & "1036" & vbTab & "Documents électroniques", "102" & vbTab & "1031" & vbTab & "Elektronische Dokumente"},
                          IO.File.ReadAllLines(dll & ".strings"))
             Assert.Equal(64, New FileInfo(dll).Length) ' the template, without the old file's tail
             Assert.Contains("eDocs.lnk=@" & WindowsPath(sb, "out/eDocsResources.dll") & ",-102", IO.File.ReadAllText(sb("sc/desktop.ini")))
