@@ -181,7 +181,11 @@ namespace InstallHPSA
                         //Save hc settings
                         getHCSettings();
                     }
-                    catch { }
+                    catch (Exception ex)
+                    {
+                        sbInstall.AppendLine("An Error occured: " + ex.Message);
+                        sbInstall.AppendLine("");
+                    }
                     sbInstall.AppendLine("Install Settings:");
                     sbInstall.AppendLine("Ugrading: " + isUpgrade.ToString());
                     sbInstall.AppendLine("Preinstall: " + isPreInstall.ToString());
@@ -678,12 +682,14 @@ namespace InstallHPSA
                 {
                     RegistryKey rk_ts = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                     rk_ts.SetValue("Install", installSetting);
+                    rk_ts.Close();
                 }
 
                 if (isSendEnabled)
                 {
                     RegistryKey rk_ts = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                     rk_ts.SetValue("Send", "Yes");
+                    rk_ts.Close();
                 }
 
                 // For example, an upgrade from 4.x gets only Install and Send back, while one from
@@ -695,36 +701,42 @@ namespace InstallHPSA
                     {
                         RegistryKey rk_ts = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                         rk_ts.SetValue("RunTime", sSchedulerTime);
+                        rk_ts.Close();
                     }
 
                     if (!String.IsNullOrEmpty(sSchedulerFrequency))
                     {
                         RegistryKey rk_ts = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                         rk_ts.SetValue("Frequency", sSchedulerFrequency);
+                        rk_ts.Close();
                     }
 
                     if (!String.IsNullOrEmpty(installSetting))
                     {
                         RegistryKey rk_ts = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                         rk_ts.SetValue("Install", installSetting);
+                        rk_ts.Close();
                     }
 
                     if (!String.IsNullOrEmpty(tuneUpRunDay))
                     {
                         RegistryKey rk_tu = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true);
                         rk_tu.SetValue("RunDay", tuneUpRunDay);
+                        rk_tu.Close();
                     }
 
                     if (!String.IsNullOrEmpty(tuneUpFrequencey))
                     {
                         RegistryKey rk_tu = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true);
                         rk_tu.SetValue("Frequency", tuneUpFrequencey);
+                        rk_tu.Close();
                     }
 
                     if (!String.IsNullOrEmpty(tuenUpRunTime))
                     {
                         RegistryKey rk_tu = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true);
                         rk_tu.SetValue("RunTime", tuenUpRunTime);
+                        rk_tu.Close();
                     }
                 }
             }
@@ -923,12 +935,14 @@ namespace InstallHPSA
                 strPath2 = "";
 
                 //for 64bit OS
-                if (Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport") != null)
+                RegistryKey wow = Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport");
+                if (wow != null)
                 {
-                    if (Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport").GetValue("Version") != null)
+                    if (wow.GetValue("Version") != null)
                     {
                         strPath2 = "Wow6432Node\\";
                     }
+                    wow.Close();
                 }
 
                 return strPath2;

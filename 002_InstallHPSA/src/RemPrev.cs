@@ -82,9 +82,14 @@ namespace InstallHPSA
 
         private void bgInstaller_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
+            if (e.Error != null)
+            {
+                Program.sbInstall.AppendLine("An Error occured: " + e.Error.Message);
+                Program.sbInstall.AppendLine("");
+            }
             if(_RunTasks == RunTasks.InstallTaskBar)
             {
-                if((bool)e.Result == true)
+                if(e.Error == null && (bool)e.Result == true)
                 {
                     this.DialogResult = DialogResult.Yes;
                 }
@@ -176,7 +181,7 @@ namespace InstallHPSA
                         Process process = new Process();
                         string executable = File.ReadAllText(fInfo.FullName);
                         string[] spl = executable.Split(new char[] { '"' });
-                        if (spl.Length > 0)
+                        if (spl.Length > 1)
                         {
                             process.StartInfo.FileName = spl[1];
                             if (spl.Length > 2)
@@ -187,7 +192,7 @@ namespace InstallHPSA
                             process.Start();
                             process.WaitForExit();
                             int exitCode = process.ExitCode;
-                            Program.sbInstall.AppendLine("Executing: " + spl[1] + " " + executable.Substring(executable.IndexOf(spl[2])));
+                            Program.sbInstall.AppendLine("Executing: " + spl[1] + " " + process.StartInfo.Arguments);
                             Program.sbInstall.AppendLine("Exit Code: " + exitCode.ToString());
                             Program.sbInstall.AppendLine("");
                         }
@@ -251,6 +256,7 @@ namespace InstallHPSA
 
                 RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + this.SFSettings.set64BitPath() + "MellaDor\\CPSS", true);
                 key.SetValue("ServerName", aclmServer);
+                key.Close();
                 Program.sbInstall.AppendLine("Set ACLM Server: " + aclmServer);
 
                 Program.sbInstall.AppendLine("");
@@ -396,7 +402,11 @@ namespace InstallHPSA
             {
                 csRemASL.removeASL();
             }
-            catch { }
+            catch (Exception ex)
+            {
+                Program.sbInstall.AppendLine("An Error occured: " + ex.Message);
+                Program.sbInstall.AppendLine("");
+            }
         }
         private void installCeement()
         {

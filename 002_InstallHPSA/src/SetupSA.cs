@@ -213,11 +213,14 @@ namespace InstallHPSA
                     // This probe opens the product's own subkey only to test that it exists. The
                     // delete further down goes through the parent, opened writable, because
                     // DeleteSubKey acts on a child of the key it is called on.
-                    if (Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + set64BitPath() + @"Microsoft\Windows\CurrentVersion\Uninstall\InstallShield Uninstall Information\" + strProductCode) != null)
+                    RegistryKey probe = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + set64BitPath() + @"Microsoft\Windows\CurrentVersion\Uninstall\InstallShield Uninstall Information\" + strProductCode);
+                    if (probe != null)
                     {
+                        probe.Close();
                         RegistryKey delSubKey;
                         delSubKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + set64BitPath() + @"Microsoft\Windows\CurrentVersion\Uninstall\InstallShield Uninstall Information", true);
                         delSubKey.DeleteSubKey(strProductCode);
+                        delSubKey.Close();
                     }
 
                     //Delete the directory ..\Installshield Installation Information\<product code>
@@ -256,6 +259,7 @@ namespace InstallHPSA
                 // SharedDLLs holds a reference count per file path. Writing 2 replaces any
                 // existing count rather than adding to it.
                 key.SetValue(getToolsPath() + "UninstallHPSA.exe", 2);
+                key.Close();
 
             }
             catch (Exception ex)
@@ -280,6 +284,7 @@ namespace InstallHPSA
                         // entry at the end of the list without a trailing ";" stays.
                         key.SetValue("AddRemoveNames", sAddName.Replace("Support;", ""));
                     }
+                    key.Close();
                 }
             }
             catch
@@ -734,12 +739,14 @@ namespace InstallHPSA
 
                 // CreateSubKey opens the key if it exists and creates it otherwise. It only
                 // returns null when it fails, so the first call already ensures the key.
-                if (Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties") == null)
+                using (RegistryKey created = Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties"))
+                if (created == null)
                 {
-                    Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties");
+                    Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties")?.Close();
                 }
                 RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties", true);
                 key.SetValue("UUID", strUUID);
+                key.Close();
 
                 Program.sbInstall.AppendLine("Setting UUID: " + strUUID);
                 Program.sbInstall.AppendLine("");

@@ -75,11 +75,18 @@ namespace Suite.Tests
             using (var sb = Setup())
             {
                 Installed(sb, "5.1.0.0");
+                // the stand-alone resources' removal commands: one without quotes is passed over, the others still run
+                sb.Write(App + "Resources/Install/a.txt", "remove.exe /all");
+                sb.Write(App + "Resources/Install/b.txt", $"\"{sb["setup/HPHASUtil.exe"]}\" /remove b");
+                sb.Write(App + "Resources/Install/c.txt", $"\"{sb["setup/HPHASUtil.exe"]}\" /remove c");
 
                 var run = Install(sb, "/s");
 
                 Assert.Equal(0, run.Code);
                 Assert.Equal("UninstallHPSA.exe", Calls(sb)[0]);
+                Assert.Contains("HPHASUtil.exe /remove b", sb.Calls);
+                Assert.Contains("HPHASUtil.exe /remove c", sb.Calls);
+                Assert.DoesNotContain("outside the bounds", Log(sb));
                 Assert.Contains("regsvr32.exe /s " + sb.Dir + "/" + App + "Resources\\GARRIRAMessenger\\GARRIRATaskbar.dll", sb.Calls);
                 Assert.Contains("Upgrading version: 5.1.0.0", Log(sb));
                 Assert.Equal("Weekly", sb.Reg(Product + @"\HPHC", "Frequency"));
