@@ -78,6 +78,7 @@ Public Class SettingsType
         Try
             ' The constructor's handle is read-only, so the key is reopened writable here; a
             ' missing key is created below.
+            If settingsKeyCU IsNot Nothing Then settingsKeyCU.Close()
             settingsKeyCU = Registry.CurrentUser.OpenSubKey(regKeyPath, True)
         Catch ex As Exception
             errStr &= "error getting settingsKey to write: " & ex.Message

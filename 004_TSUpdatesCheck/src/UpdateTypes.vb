@@ -125,6 +125,7 @@ Public Class ResMonSettings : Inherits SettingsType
                 errStr &= "error saving settings values into registry: " & ex.Message
                 Return False
             End Try
+        Else : Return False
         End If
 
         Return True

@@ -454,7 +454,6 @@ Module checkerMain
     Private Sub OnResMonSettingsChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         If isDebug Then debugMessage("OnResMonSettingsChanged")
         'load new settings
-        resMonSettingsObj = Nothing         'get rid of the old obj
         ' The monitoring loop reads resMonSettingsObj fresh on each sample, so new thresholds and
         ' Enabled apply from the next sample. This runs on the registry monitor's thread.
         resMonSettingsObj = New ResMonSettings        're-initialize the resMonSettingsObj to get the latest values
