@@ -169,7 +169,7 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                             string resultIssueResultFile = PathHelper.Combine(activeCheckCycle.HPDObjectRun.ResultIssueResultFile);
                             // This must come before HPDObjectRun: the old result file is removed
                             // first so that appended issues start from an empty file.
-                            BackupResultIssueResultFile(activeCheckCycle.HPDObjectRun.ResultIssueResultFile);
+                            BackupResultIssueResultFile(resultIssueResultFile);
 
                             LogUtil.LogMsg(string.Format("[ Watching]\t\t Run HPDobject with  /xmlin:\"{0}\" /xmlout:\"{1}\" {2}", inputIssueListFile, resultIssueResultFile, (activeCheckCycle.HPDObjectRun.Append) ? "/append" : ""));
                             HPDObject.HPDObjectRun(inputIssueListFile, resultIssueResultFile, activeCheckCycle.HPDObjectRun.Append);
@@ -203,8 +203,12 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
             finally
             {
                 // Runs on success, failure and cancel alike, so the TEMP backups never outlive the
-                // run; restore happens only on cancel, before this.
+                // run; a cancelled run gets its backups restored first.
                 HPAsset.HPAssetRelease();
+                if (Cancelled)
+                {
+                    this.RestoreDetectionFiles();
+                }
                 // Delete temp files which are backud from detection
                 this.DeleteTempDetectionFiles();
             }
@@ -302,8 +306,9 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
                     doc1.Save(path3);
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                LogUtil.LogMsg(string.Format("[    Error] MergeExclusionList - failed to build {0}. Reason is {1}", path3, ex.Message));
             }
         }
 

@@ -97,6 +97,15 @@ namespace Suite.Tests
                 Assert.Equal("<IssueResults><Issue id=\"Earlier\" result=\"Detected\" /></IssueResults>", File.ReadAllText(sb[Home + "IssueResults.xml"]));
                 Assert.Equal("false", sb.Reg(ActiveCheck, "Cancel"));
             }
+            using (var sb = Installed()) // a cancel first seen between two cycles
+            {
+                sb.Write(Home + "IssueResults.xml", "<IssueResults><Issue id=\"Earlier\" result=\"Detected\" /></IssueResults>");
+
+                var run = sb.Run(Probe, "DetectAsync", "End Detecting - activeCheckCycle name: Collecting");
+
+                Assert.Equal(new[] { "completed DetectAsync cancelled=True error=" }, Lines(run.Output, "completed "));
+                Assert.Equal("<IssueResults><Issue id=\"Earlier\" result=\"Detected\" /></IssueResults>", File.ReadAllText(sb[Home + "IssueResults.xml"]));
+            }
         }
 
         [Fact]
