@@ -137,8 +137,12 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                 {
                     // The returned process is not waited on, because /persist keeps the instance
                     // alive; the two second sleep gives it time to start. A null return from Run
-                    // is not detected here.
-                    ProcessHelper.Run(hpasset, arguments);
+                    // is not detected here; the handle of a started one is released.
+                    Process persistent = ProcessHelper.Run(hpasset, arguments);
+                    if (persistent != null)
+                    {
+                        persistent.Close();
+                    }
                     Thread.Sleep(2000);
                 }
                 catch (Exception e)

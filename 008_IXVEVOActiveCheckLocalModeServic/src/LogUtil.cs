@@ -59,9 +59,9 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                     logFile.Close();
                     logFile.Dispose();
                     StartNewLogFile();
-                    // The current log file has just been moved to _1, so Create starts a fresh,
-                    // empty file.
-                    logFile = new FileStream(strFileName, FileMode.Create, FileAccess.Write);
+                    // The current log file has just been moved to _1, so Append starts a fresh,
+                    // empty file; if the move failed, the message goes on the end of the old one.
+                    logFile = new FileStream(strFileName, FileMode.Append, FileAccess.Write);
                 }
                 logFile.Write(bytes, 0, bytes.Length);
                 logFile.Close();

@@ -28,7 +28,7 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                         {
                             // Drops empty pieces and the captured separators that Regex.Split
                             // returns alongside the real pieces.
-                            if ((string.Compare(tmp, "\\") != 0) && (string.Compare(tmp, "/") != 0) && !string.IsNullOrEmpty(tmp))
+                            if ((string.Compare(tmp, @"\\") != 0) && (string.Compare(tmp, "/") != 0) && !string.IsNullOrEmpty(tmp))
                             {
                                 if (isFirst)
                                 {

@@ -132,6 +132,10 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
             {
                 // The named event is opened with read and synchronize rights only, enough to test
                 // it without changing it.
+                if (stopEvent != null)
+                {
+                    stopEvent.Close();
+                }
                 stopEvent = EventWaitHandle.OpenExisting(name,
                     SecAccessControl.EventWaitHandleRights.ReadPermissions | SecAccessControl.EventWaitHandleRights.Synchronize);
                 // A zero timeout polls the state without blocking. A missing event means no stop

@@ -99,11 +99,13 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                         for (int j = 0; j < subDirs.Length; j++)
                         {
                             subRegKey = OpenSubKey(parentKey, subDirs[j], false, RegistryHelper.RegWow64Options.KEY_WOW64_32KEY);
+                            parentKey.Close();
                             parentKey = subRegKey;
                         }
                         // Throws when subRegKey is null, for example when the subkey string is
                         // empty, and the catch leaves str empty.
                         str = (string)subRegKey.GetValue(name);
+                        subRegKey.Close();
                     }
                     catch
                     {
@@ -174,9 +176,11 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                         for (int i = 0; i < subDirs.Length; i++)
                         {
                             subRegKey = OpenSubKey(parentKey, subDirs[i], true, RegistryHelper.RegWow64Options.KEY_WOW64_32KEY);
+                            parentKey.Close();
                             parentKey = subRegKey;
                         }
                         subRegKey.SetValue(name, value);
+                        subRegKey.Close();
                         bsucceed = true;
                     }
                     catch
@@ -209,9 +213,8 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                 {
                     throw new Win32Exception("Exception encountered opening registry key.");
                 }
-                // The handle is wrapped with ownsHandle false, so disposing the returned key never
-                // closes it.
-                subKey = RegistryHelper.PointerToRegistryKey(subKeyHandle, writable, false);
+                // The key owns the handle, so closing the returned key closes it.
+                subKey = RegistryHelper.PointerToRegistryKey(subKeyHandle, writable, true);
             }
             return subKey;
         }

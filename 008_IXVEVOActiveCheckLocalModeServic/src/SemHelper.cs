@@ -35,7 +35,7 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                 if (!File.Exists(sem))
                 {
                     // Create the mutex file
-                    semaphoreStream = new FileStream(sem, FileMode.Create, FileAccess.Write);
+                    semaphoreStream = new FileStream(sem, FileMode.CreateNew, FileAccess.Write);
                     LogUtil.LogMsg(string.Format("[ Watching] Lock - Semaphore file : {0} not exists and created.", sem));
 
                     // Set data flag for ACLM

@@ -34,8 +34,8 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
         /// </summary>
         public static void SetValue(string xmlFile, string className, string propertyName, string newValue)
         {
-            // Every failure is swallowed, including a missing file, a missing class element or a
-            // save error, so the caller never learns whether the value was written.
+            // Every failure, including a missing file, a missing class element or a save error, is
+            // logged and not thrown.
             try
             {
                 XmlDocument xmlDocument = new XmlDocument();
@@ -57,8 +57,9 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                 }
                 xmlDocument.Save(xmlFile);
             }
-            catch (Exception)
+            catch (Exception e)
             {
+                LogUtil.LogMsg("[    Error] XmlHelper.SetValue - failed to set " + className + "/" + propertyName + " in " + xmlFile + ", reason is " + e.Message);
             }
         }
 

@@ -73,10 +73,14 @@ namespace Suite.Tests
         {
             using (var sb = Installed())
             {
+                // a pair of backslashes separates folders in the configuration's paths
+                File.WriteAllText(sb[Home + "Master.config"], File.ReadAllText(sb[Home + "Master.config"]).Replace("Inventory/SysID.ini", @"Inventory\\SysID.ini"));
+
                 var run = sb.Run(Probe, "Detect");
                 Assert.Equal(0, run.Code);
                 Assert.Equal(new[] { "completed Detect cancelled=False error=" }, Lines(run.Output, "completed "));
                 Assert.True(File.Exists(sb[Home + "SysID.xml"]));
+                Assert.Contains(@"ActiveCheck\Inventory\SysID.ini /xmloutlite", sb.Calls);
 
                 Assert.Equal(0, sb.Run(Probe, "HPAssetInventory", sb[Home + "Inventory/SysID.ini"], sb["inventory.xml"]).Code);
                 Assert.Contains("<SystemID>fd</SystemID>", File.ReadAllText(sb["inventory.xml"]));
