@@ -532,10 +532,9 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager
             pos = 0;
             try
             {
-                // This calls the public UpdateApp, which checks the semaphore and runs Reset
-                // again, and then sets weight to 1 and pos to 0, unlike the other async cores that
-                // call their Core method directly.
-                this.UpdateApp();
+                // Like the other async cores this calls its Core method directly, so a cancel made
+                // before the worker starts is not reset.
+                this.UpdateAppCore();
             }
             catch (Exception e)
             {
@@ -648,8 +647,8 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager
 
         private string GetFullPathforGAC(string strongName)
         {
-            // An empty string is returned when the assembly cannot be loaded; the error is
-            // swallowed here and only shows up when the proxy is created.
+            // An empty string is returned when the assembly cannot be loaded; the error is logged
+            // here.
             string fullpath = "";
             try
             {
@@ -657,8 +656,9 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager
                 Assembly a = Assembly.Load(aname);
                 fullpath = a.Location;
             }
-            catch
+            catch (Exception ex)
             {
+                LogUtil.LogMsg("[  Aborted] GetFullPathforGAC - failed to load " + strongName + ", reason is " + ex.Message);
             }
 
             return fullpath;

@@ -5,6 +5,7 @@ using System.Reflection;
 using System.CodeDom;
 using System.CodeDom.Compiler;
 using System.Collections;
+using System.Linq;
 
 namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 	#region ProxyGenerator
@@ -52,7 +53,7 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 				compileResults.AppendFormat("  {0}\n", results.Errors[i].ErrorText);
 			}
 
-			if (results.Errors.Count > 0) {
+			if (results.Errors.HasErrors) {
 				throw new ServiceFacade.InitializationException(compileResults.ToString());
 			}
 
@@ -153,13 +154,13 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 		}
 
 		/// <summary>
-		/// GetProperties on an interface returns only members it declares itself, so properties
-		/// from inherited interfaces are not forwarded.
+		/// GetProperties on an interface returns only members it declares itself, so those of the
+		/// interfaces it inherits are added.
 		/// </summary>
 		static CodeTypeMemberCollection GenerateInterfaceProperties(Type targetClass, Type targetInterface) {
 			CodeTypeMemberCollection properties = new CodeTypeMemberCollection();
 
-			foreach (PropertyInfo pi in targetInterface.GetProperties()) {
+			foreach (PropertyInfo pi in targetInterface.GetProperties().Concat(targetInterface.GetInterfaces().SelectMany(i => i.GetProperties()))) {
 				CodeMemberProperty metaProperty = new CodeMemberProperty();
 				metaProperty.Name = pi.Name;
 				metaProperty.Type = new CodeTypeReference(pi.PropertyType);
@@ -212,7 +213,7 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 		static CodeTypeMemberCollection GenerateInterfaceMethods(Type targetClass, Type targetInterface) {
 			CodeTypeMemberCollection methods = new CodeTypeMemberCollection();
 
-			foreach (MethodInfo mi in targetInterface.GetMethods()) {
+			foreach (MethodInfo mi in targetInterface.GetMethods().Concat(targetInterface.GetInterfaces().SelectMany(i => i.GetMethods()))) {
 				// Accessors of properties and events carry SpecialName and are produced by the
 				// property and event generators, so they are skipped here.
 				if ((mi.Attributes & MethodAttributes.SpecialName) == 0) {	// skip events & properties
@@ -315,7 +316,7 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 			const string eventSubscriberMethodNamePrefix = "On";
 			CodeTypeMemberCollection events = new CodeTypeMemberCollection();
 
-			foreach (EventInfo ei in targetInterface.GetEvents()) {
+			foreach (EventInfo ei in targetInterface.GetEvents().Concat(targetInterface.GetInterfaces().SelectMany(i => i.GetEvents()))) {
 				// Each interface event is redeclared on the proxy. A private On<Event> handler,
 				// subscribed to _obj's event in the constructor, raises it again.
 				if (!ei.IsSpecialName) {

@@ -60,9 +60,17 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 			string localizedInterfaceAssemblyFile = tempDirectory + "/" + Path.GetFileName(interfaceAssemblyFilename);;
 
 			// The key lets UnloadDynamicAppDomain find this domain again. The cast throws if the
-			// compiled class does not implement ISupportUnloading.
-			object proxyObject = proxyGenerator.GenerateRemotedProxyObject(tempDirectory, localizedClassAssemblyFile, targetClassName, localizedInterfaceAssemblyFile, targetInterfaceName);
-			((ISupportUnloading)proxyObject).AppDomainKey = appdomainKey;
+			// compiled class does not implement ISupportUnloading; a failed proxy's domain is
+			// unregistered and unloaded, and its folder left to the cleanup pass.
+			object proxyObject;
+			try {
+				proxyObject = proxyGenerator.GenerateRemotedProxyObject(tempDirectory, localizedClassAssemblyFile, targetClassName, localizedInterfaceAssemblyFile, targetInterfaceName);
+				((ISupportUnloading)proxyObject).AppDomainKey = appdomainKey;
+			} catch {
+				_appDomainRegistry.Remove(appdomainKey);
+				AppDomain.Unload(transientDomain);
+				throw;
+			}
 
 			return proxyObject;
 		}
@@ -165,7 +173,7 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 		static bool IsSubDirectoryInUse(string subDirectory) {
 			bool inUse = false;
 			foreach (AppDomainRegistryEntry value in _appDomainRegistry.Values) {
-				if (subDirectory == value.DynamicApplicationBaseDirectory) {
+				if (Path.GetFullPath(subDirectory) == Path.GetFullPath(value.DynamicApplicationBaseDirectory)) {
 					inUse = true;
 					break;
 				}
@@ -189,7 +197,7 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 
 		static Assembly OnAssemblyResolve(object sender, ResolveEventArgs args) {
 			Assembly theAssemblyRequested = null;
-			string shortAssemblyName = args.Name.Substring(0, args.Name.IndexOf(','));
+			string shortAssemblyName = new AssemblyName(args.Name).Name;
 			string dllAssemblyName = shortAssemblyName + ".dll";
 			string exeAssemblyName = shortAssemblyName + ".exe";
 
