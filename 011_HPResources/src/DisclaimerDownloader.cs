@@ -248,6 +248,7 @@ namespace HPResources
                 process.StartInfo = startInfo;
                 process.Start();
                 process.WaitForExit();
+                process.Close();
             }
         }
 

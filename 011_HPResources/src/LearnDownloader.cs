@@ -327,6 +327,7 @@ namespace HPResources
                 process.StartInfo = startInfo;
                 process.Start();
                 process.WaitForExit();
+                process.Close();
             }
         }
 

@@ -122,7 +122,8 @@ namespace HPResources
                 unzipResource("GARRIRA_Config");
                 removeZip("GARRIRA_Config");
 
-                HelperMethods.setResourceVersion(serVer.ToString());
+                if (downloadedSuccessfully())
+                    HelperMethods.setResourceVersion(serVer.ToString());
 
                 // Set Session to reload on next GARRIRA launch.
                 HelperMethods.setReload();
@@ -294,6 +295,7 @@ namespace HPResources
                 process.StartInfo = startInfo;
                 process.Start();
                 process.WaitForExit();
+                process.Close();
             }
         }
 
@@ -363,6 +365,7 @@ namespace HPResources
                 process.StartInfo = startInfo;
                 process.Start();
                 process.WaitForExit();
+                process.Close();
             }
         }
 

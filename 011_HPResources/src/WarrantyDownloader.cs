@@ -69,10 +69,11 @@ namespace HPResources
                     loWebClient.Proxy = WebRequest.DefaultWebProxy;
                     loWebClient.Proxy.Credentials = CredentialCache.DefaultCredentials;
                     loWebClient.DownloadFile(serverWarrantyFileLoc, fileLoc);
-                    unzipCab(fileLoc);
+                    bool unzipped = unzipCab(fileLoc);
                     removeZip(fileLoc);
+                    if (unzipped)
+                        HelperMethods.setWarrantyVersion(serVer.ToString());
                 }
-                HelperMethods.setWarrantyVersion(serVer.ToString());
             }
             catch (Exception) { }
         }
@@ -81,7 +82,8 @@ namespace HPResources
         /// Unzips the cab file using the unzip.exe tool.
         /// </summary>
         /// <param name="path">Full path to the cab file.</param>
-        internal void unzipCab(string path)
+        /// <returns>False when the cab is not signed and nothing was unpacked.</returns>
+        internal bool unzipCab(string path)
         {
             string garriraPath = HelperMethods.getHealthCheckPath();
             // execute unzip.exe tool
@@ -100,7 +102,10 @@ namespace HPResources
                 process.StartInfo = processInfo;
                 process.Start();
                 process.WaitForExit();
+                process.Close();
+                return true;
             }
+            return false;
         }
 
         /// <summary>

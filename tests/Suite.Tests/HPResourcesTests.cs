@@ -123,6 +123,16 @@ namespace Suite.Tests
                 Assert.Equal("2.0.0.0", sb.Reg(@"HKLM\Software\MellaDor\HPActiveSupport\GARRIRA", "ResourceVersion"));
                 Assert.Equal("1", sb.Reg(@"HKCU\Software\MellaDor\HPActiveSupport\GARRIRA", "Reload"));
             }
+            using (var sb = Machine()) // a resource the server lacks: the configuration arrives, the version waits for the next run
+            {
+                ServeResources(sb);
+                File.Delete(sb[Srv + "ResA.cab"]);
+
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
+
+                Assert.Equal("config", File.ReadAllText(sb["hpsa/Resources/GARRIRA_Config.dll"]));
+                Assert.Equal("1.0.0.0", sb.Reg(@"HKLM\Software\MellaDor\HPActiveSupport\GARRIRA", "ResourceVersion"));
+            }
         }
 
         [Fact]
@@ -138,6 +148,18 @@ namespace Suite.Tests
 
                 Assert.Equal("tool", File.ReadAllText(sb["hpsa/Warranty/BRIVAZA.exe"]));
                 Assert.Equal("2.0.0.0", sb.Reg(@"HKLM\Software\MellaDor\HPActiveSupport\GARRIRA", "WarrantyVersion"));
+            }
+            using (var sb = Machine()) // an unsigned tool is not unpacked, and the version waits for the next run
+            {
+                ServeResources(sb);
+                sb.Write(Srv + "GARRIRA_Warranty.xml", "<GARRIRA_Warranty><WarrantyVersion>2.0.0.0</WarrantyVersion></GARRIRA_Warranty>");
+                sb.Zip(Srv + "BRIVAZA.cab", "BRIVAZA.exe", "tool");
+                sb.Write("unsigned", "BRIVAZA.cab\n");
+
+                var run = sb.Run("HPResources.exe"); Assert.True(run.Code == 0, run.Output);
+
+                Assert.False(File.Exists(sb["hpsa/Warranty/BRIVAZA.exe"]));
+                Assert.Equal("1.0.0.0", sb.Reg(@"HKLM\Software\MellaDor\HPActiveSupport\GARRIRA", "WarrantyVersion"));
             }
         }
 
