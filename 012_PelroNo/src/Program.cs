@@ -118,6 +118,7 @@ namespace PelroNo
                         resName = xml.getExecutableName(troubleResource.Command);
 
                         filePath = path + resName;
+                        resName = Path.GetFileNameWithoutExtension(resName);
                     }
                     else
                     {
@@ -377,15 +378,15 @@ namespace PelroNo
 
         public void initialize()
         {
-            recycle = Convert.ToBoolean(getValue("Recycle"));
-            temp = Convert.ToBoolean(getValue("Temp"));
-            tempInternet = Convert.ToBoolean(getValue("TempInternet"));
-            tempInternetFirefox = Convert.ToBoolean(getValue("TempInternetFirefox"));
+            bool.TryParse(getValue("Recycle"), out recycle);
+            bool.TryParse(getValue("Temp"), out temp);
+            bool.TryParse(getValue("TempInternet"), out tempInternet);
+            bool.TryParse(getValue("TempInternetFirefox"), out tempInternetFirefox);
             chckDsk = getValue("ChkDisk");
-            winChkDsk = Convert.ToBoolean(getValue("WinChkDisk"));
-            sysRestore = Convert.ToBoolean(getValue("SystemRestore"));
-            defrag = Convert.ToBoolean(getValue("Defrag"));
-            restart = Convert.ToBoolean(getValue("Restart"));
+            bool.TryParse(getValue("WinChkDisk"), out winChkDsk);
+            bool.TryParse(getValue("SystemRestore"), out sysRestore);
+            bool.TryParse(getValue("Defrag"), out defrag);
+            bool.TryParse(getValue("Restart"), out restart);
         }
 
         public void readXML()
@@ -401,6 +402,7 @@ namespace PelroNo
                     System.Windows.Forms.MessageBox.Show(reader.Name.ToString());
                 }
             }
+            reader.Close();
         }
 
         public String getValue(String element)
@@ -418,11 +420,13 @@ namespace PelroNo
                     // Moves onto the element's text node; an empty element yields the next node's
                     // value instead.
                     reader.Read();
-                    return reader.Value;
+                    string value = reader.Value;
+                    reader.Close();
+                    return value;
                 }
             }
-            // A missing element gives an empty string, which Convert.ToBoolean rejects with a
-            // FormatException in initialize.
+            reader.Close();
+            // A missing element gives an empty string, which initialize reads as false.
             return "";
         }
     }
