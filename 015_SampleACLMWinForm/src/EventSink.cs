@@ -90,9 +90,13 @@ namespace SampleACLMWinForm
                     {
                         this.mainWindow.AppendProgressDescription(
                             "Completed Successfully.");
-                        // The success branch returns before the shared reset at the end, so
-                        // OperationType is left unchanged here; only the cancel and error branches
-                        // reset it in this handler.
+                        // The success branch returns before the shared reset at the end. A single
+                        // job is over here; the combined job completes after each of its stages and
+                        // returns to idle when its progress reaches 100 percent.
+                        if (this.mainWindow.OperationType != OperationType.UpdateAndDetect)
+                        {
+                            this.mainWindow.OperationType = OperationType.None;
+                        }
                         return;
                     }
                     else if (e.Error == null)

@@ -1,3 +1,4 @@
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using Xunit;
@@ -109,6 +110,23 @@ namespace Suite.Tests
 
                 Assert.Equal(new[] { "completed DetectAsync cancelled=True error=" }, Lines(run.Output, "completed "));
                 Assert.Equal("<IssueResults><Issue id=\"Earlier\" result=\"Detected\" /></IssueResults>", File.ReadAllText(sb[Home + "IssueResults.xml"]));
+            }
+        }
+
+        [Fact]
+        public void TheSampleFormIsIdleAgainAfterADetectionWithNoCycles()
+        {
+            using (var sb = Installed())
+            {
+                sb.Write(Home + "Master.config", "<ActiveCheckDetection><ActiveCheckCycleCollection /></ActiveCheckDetection>");
+                var form = sb.Start("SampleACLMWinForm.exe");
+
+                // press Detect, the first button, twice; then end the form
+                const string presses = "w=$(timeout 60 xdotool search --sync --onlyvisible --name 'IXVEVO Active Check' | head -1); sleep 4; for i in 1 2; do xdotool mousemove --window $w 25 12 click 1; sleep 8; done; pkill -f SampleACLMWinForm.exe";
+                Process.Start(new ProcessStartInfo("bash", "-c \"" + presses + "\"") { UseShellExecute = false }).WaitForExit();
+                form.Wait(60);
+
+                Assert.Equal(3, sb.Calls.Split('\n').Count(l => l == "hpasset.exe /silent /persist /utf8")); // the machine facts, then two detections
             }
         }
 
