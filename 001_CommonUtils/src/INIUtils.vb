@@ -20,12 +20,13 @@ Public Class INIUtils
                 Dim rsContentLower As String = rsContent.ToLower()
                 Dim urlValLoc As Integer = rsContentLower.IndexOf(searchStr.ToLower())
 
-                ' The search is case-insensitive. A match at index 0 is treated as not found.
-                If urlValLoc > 0 Then
-                    Dim EOL As Integer = rsContent.IndexOf(vbCr, urlValLoc)
+                ' The search is case-insensitive.
+                If urlValLoc >= 0 Then
+                    Dim EOL As Integer = rsContent.IndexOfAny(vbCrLf.ToCharArray(), urlValLoc)
+                    If EOL < 0 Then EOL = rsContent.Length
                     If EOL > 0 Then
-                        ' The value is the text after searchStr up to the next CR, e.g. "URL=" on
-                        ' "URL=abc" gives "abc". A last line with no CR gives "".
+                        ' The value is the text after searchStr up to the line end, e.g. "URL=" on
+                        ' "URL=abc" gives "abc"; a last line with no line break runs to the end.
                         returnValue = rsContent.Substring(urlValLoc + searchStr.Length, EOL - urlValLoc - searchStr.Length)
                     End If
                 End If

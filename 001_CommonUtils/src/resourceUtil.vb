@@ -35,6 +35,8 @@ Public Class ResourceUtil
         ' Manifest names are assembly name plus "." plus file name, e.g. "Setup.a.dll" for an
         ' entry assembly named Setup.
         objStreamReader = entry_assembly.GetManifestResourceStream(entry_assembly.GetName.Name + internalResourceFile)
+        ' No such resource: the output file is released before the read below fails.
+        If objStreamReader Is Nothing Then fileWriter.Close()
         'Set the min. chunk to be read from disk as 4,096
         dataLengthToRead = 4096
         dataBuffer = New Byte(dataLengthToRead) {}

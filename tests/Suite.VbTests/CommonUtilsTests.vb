@@ -12,6 +12,8 @@ Public Class CommonUtilsTests
             Assert.Equal("http://x/y", INIUtils.getINIValue(file, "url="))
             Assert.Equal("", INIUtils.getINIValue(file, "Missing="))
             Assert.Equal("", INIUtils.getINIValue(file & ".none", "URL="))
+            IO.File.WriteAllText(file, "[RS]" & vbCrLf & "Name=z") ' no line break after the last line
+            Assert.Equal("z", INIUtils.getINIValue(file, "Name="))
         Finally
             IO.File.Delete(file)
         End Try
