@@ -115,7 +115,7 @@ namespace Resource
             catch (Exception caughtException)
             {
                 DebugLog.Add("HPThermalAssistant.installControlPanel(): Catch statement. Error = " + caughtException.Message);
-                returnValue[0] = 0;
+                returnValue[0] = 1;
                 returnValue[1] = DebugLog;
                 return returnValue;
             }
@@ -463,9 +463,9 @@ namespace Resource
             {
                 DebugLog.Add("HPThermalAssistant.unInstallCoolSense2Flag(): Entering");
 
-                if (File.Exists(strAppPath + "Resources\\HPThermalAssistant\\HPCoolSense2.0.dll"))
+                if (File.Exists(strAppPath + "Resources\\HPThermalAssistant\\HPThermalAssistant.dll"))
                 {
-                    File.Delete(strAppPath + "Resources\\HPThermalAssistant\\HPCoolSense2.0.dll");
+                    File.Delete(strAppPath + "Resources\\HPThermalAssistant\\HPThermalAssistant.dll");
                 }
 
                 // This is logged whether or not the file existed.

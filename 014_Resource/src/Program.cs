@@ -112,7 +112,7 @@ namespace Resource
                     int intUninstallAccessoriesFlagResult = accinst.uninstallAccessoriesFlag();
                     intReturnCode += intUninstallAccessoriesFlagResult;
                     DebugLog.Add("uninstallAccessoriesFlag = " + intUninstallAccessoriesFlagResult.ToString());
-                    DebugLog.Add("Exiting Uninstall segment of Main" + "/n" + "Return code = " + intReturnCode.ToString());
+                    DebugLog.Add("Exiting Uninstall segment of Main" + Environment.NewLine + "Return code = " + intReturnCode.ToString());
                 }
                 else
                 {
@@ -150,7 +150,7 @@ namespace Resource
                             DebugLog.Add("Main: intUninstallThermalFlag1Result = " + intInstallThermalFlag1Result.ToString());
                             DebugLog.Add("Main: intReturnCode = " + intReturnCode.ToString());
                             DebugLog.Add("Main: HP CoolSense 1.0 Flag Uninstall Attempt Complete.");
-                            DebugLog.Add("Exiting CoolSense1 Install segment of Main" + "/n" + "Return code = " + intReturnCode.ToString());
+                            DebugLog.Add("Exiting CoolSense1 Install segment of Main" + Environment.NewLine + "Return code = " + intReturnCode.ToString());
                         }
                     }
                     else
@@ -178,7 +178,7 @@ namespace Resource
                         int intInstallAccessoriesFlagResult = accinst.installAccessoriesFlag();
                         intReturnCode += intInstallAccessoriesFlagResult;
                         DebugLog.Add("AccessoryInstall.installAccessoriesFlag(): Result = " + intInstallAccessoriesFlagResult.ToString());
-                        DebugLog.Add("Exiting Accessories Install segment of Main" + "/n" + "Return code = " + intReturnCode.ToString());
+                        DebugLog.Add("Exiting Accessories Install segment of Main" + Environment.NewLine + "Return code = " + intReturnCode.ToString());
                     }
 
                 }
