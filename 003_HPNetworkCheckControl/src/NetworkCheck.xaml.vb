@@ -403,13 +403,13 @@ Partial Public Class NetworkCheck
                 Dim resp As HttpWebResponse = req.GetResponse()
                 Dim sr As IO.StreamReader = New IO.StreamReader(resp.GetResponseStream)
                 _wanIP = sr.ReadToEnd
+                resp.Close()
+                sr.Close()
                 ' The body holds the address on the line after the tag: "<BODY>" is 6 characters,
                 ' and the extra 2 skip the line break that follows it. The substring runs up to
                 ' the next line break.
                 Dim beginIP As Integer = _wanIP.IndexOf("<BODY>") + 8
                 _wanIP = _wanIP.Substring(beginIP, _wanIP.IndexOf(vbNewLine, beginIP) - beginIP)
-                resp.Close()
-                sr.Close()
                 Dim ip As System.Net.IPAddress
                 ' Parse throws on anything that is not an address, so the catch below clears
                 ' _wanIP and a page of other text is never reported as the public IP.
@@ -509,11 +509,12 @@ Partial Public Class NetworkCheck
     End Function
 
     ''' <summary>
-    ''' Returns an empty attributes value when no interface qualifies, so profileName is then
+    ''' Returns an empty attributes value when no interface qualifies or there is no WLAN client, so profileName is then
     ''' Nothing. If several qualify, the last one wins.
     ''' </summary>
     Private Function getCurrentWirelessConnection() As Wlan.WlanConnectionAttributes
         Dim result As New Wlan.WlanConnectionAttributes
+        If wifi Is Nothing Then Return result
         For Each wlanIface As WlanClient.WlanInterface In wifi.Interfaces
             If wlanIface.InterfaceState = 1 Then
                 Try
