@@ -46,28 +46,26 @@ Public Class ResourceFileFormat
     End Property
     Public Property locale() As String
         Get
-            ' is5LetterFormat picks between the two stored forms. The setter changes only the
-            ' short form, so locale5Letter and localeDesc keep the value found by the
-            ' constructor.
+            ' is5LetterFormat picks between the two stored forms. The setter changes both, and
+            ' with them localeDesc.
             Return IIf(is5LetterFormat, locale5Letter, locale2or5Letter)
         End Get
         Set(ByVal value As String)
             locale2or5Letter = formatLocale(value)
+            locale5Letter = convertToFiveLetterCode(locale2or5Letter)
         End Set
     End Property
     Public is5LetterFormat As Boolean = False
 
     Public resources As New List(Of locResource)
 
-    Public ReadOnly Property ToString() As String
-        Get
-            If type = fileFormatType.Invalid Then
-                Return fileName & " (" & locale & ")" & " -- Invalid xml or format"
-            Else
-                Return fileName & " (" & locale & ")"
-            End If
-        End Get
-    End Property
+    Public Overrides Function ToString() As String
+        If type = fileFormatType.Invalid Then
+            Return fileName & " (" & locale & ")" & " -- Invalid xml or format"
+        Else
+            Return fileName & " (" & locale & ")"
+        End If
+    End Function
 
     Public Sub New(ByVal path As String)
 
@@ -153,7 +151,10 @@ Public Class ResourceFileFormat
             'validate that this root node type is of LocaleXAML format
             If fileExt = "xaml" Then
                 type = fileFormatType.LocaleXAML
+                ' A keyed root holds the text itself; otherwise each keyed child element does.
+                If rootNode.Attributes("x:Key") IsNot Nothing Then resources.Add(New locResource(rootNode.Attributes("x:Key").Value, rootNode.InnerText, locale2or5Letter))
                 For Each res As XmlNode In rootNode.ChildNodes
+                    If res.NodeType <> XmlNodeType.Element Then Continue For
                     resources.Add(New locResource(res.Attributes("x:Key").Value, res.InnerText, locale2or5Letter))
                 Next
                 Return

@@ -3,6 +3,7 @@ Imports CommonUtils
 
 Public Module mainModule
     Private Declare Unicode Function SHSetLocalizedName Lib "shell32.dll" (ByVal whoPath As String, ByVal whoContainsTranslationPath As String, ByVal code As Integer) As IntPtr
+    Private Declare Unicode Function SHRemoveLocalizedName Lib "shell32.dll" (ByVal whoPath As String) As IntPtr
     Public Sub main()
 
         ' The exit code starts at failure, so an early return, a caught exception or a nonzero
@@ -73,7 +74,7 @@ Public Module mainModule
     End Function
 
     Public Function DeleteShortcut(ByVal shortcutPath As String)
-        Dim retVal As IntPtr = SHSetLocalizedName(shortcutPath, "", 0)
+        Dim retVal As IntPtr = SHRemoveLocalizedName(shortcutPath)
         Return IIf(retVal = 0, True, False)
     End Function
 

@@ -73,6 +73,10 @@ Public Class ShortcutCreatorTests
             f = Read(sb, "lang/strings_nl.xaml", "<ResourceDictionary xmlns:x=""http://schemas.microsoft.com/winfx/2006/xaml""><String x:Key=""appName"">Hallo NL</String></ResourceDictionary>")
             Assert.Equal(ResourceFileFormat.fileFormatType.LocaleXAML, f.type)
             Assert.Equal({"appName|nl-NL|1043|Hallo NL"}, Entries(f))
+            f = Read(sb, "lang/strings_sv.xaml", "<ResourceDictionary xmlns:x=""http://schemas.microsoft.com/winfx/2006/xaml""><!-- names --><String x:Key=""appName"">Hej</String></ResourceDictionary>")
+            Assert.Equal({"appName|sv-SE|1053|Hej"}, Entries(f))
+            f = Read(sb, "lang/name_da.xaml", "<String x:Key=""appName"" xmlns:x=""http://schemas.microsoft.com/winfx/2006/xaml"">Hej DA</String>") ' the keyed root holding the text
+            Assert.Equal({"appName|da-DK|1030|Hej DA"}, Entries(f))
 
             ' TSRegXML: each entry's Key is its LCID, an unknown one falls back; with no locale in the path, English is assumed
             f = Read(sb, "lang/tsreg.xml", "<AppManagementSetting><AppDataSource ApplicationName=""TS""><LocalizedDisplayNames><Entries><Entry Key=""1033"" Value=""TS Docs"" /><Entry Key=""9999"" Value=""TS ?"" /><Entry Key=""1036"" Value=""TS Documents"" /></Entries></LocalizedDisplayNames></AppDataSource></AppManagementSetting>")
