@@ -270,10 +270,14 @@ namespace BRIVAZA
 
         public bool checkAllFilesPresent()
         {
-            // Equal counts are taken to mean every expected source held a valid date.
-            if (allDates.Count != validDates.Count)
+            // Every expected source must hold a valid date; a valid date in a read-only location
+            // does not stand in for a missing one.
+            foreach (GARRIRADate date in allDates)
             {
-                return false;
+                if (!date.isValid())
+                {
+                    return false;
+                }
             }
             return true;
         }
@@ -457,11 +461,10 @@ namespace BRIVAZA
         {
             System.IO.StreamWriter directoryFile = null;
 
-            // The catch is outside the loop, so the first failing location stops all later writes
-            // without any report.
-            try
+            // A location that fails is passed over; the later ones are still written.
+            for (int i = 0; i < fLocations.Length; i++)
             {
-                for (int i = 0; i < fLocations.Length; i++)
+                try
                 {
                     string location = fLocations[i].ToString();
 
@@ -476,10 +479,10 @@ namespace BRIVAZA
                     directoryFile.Write(date);
                     directoryFile.Close();
                 }
+                catch
+                {
+                }
             }
-            catch
-            {
-            }                      
         }
 
         public bool checkEntitlementService()
@@ -938,17 +941,19 @@ namespace BRIVAZA
         {
             ManagementObjectCollection objCol = wmiCall("wmi", "Select * from MS_SystemInformation");
 
-            foreach (ManagementObject obj in objCol)
+            // A failed query gives null and leaves the values unset.
+            foreach (ManagementObject obj in (IEnumerable)objCol ?? new ManagementObject[0])
             {
                 pNumber = obj["SystemSKU"].ToString();
                 // Only the first 11 characters of the family name are kept for the model
-                // comparison.
-                systemFamily = obj["SystemFamily"].ToString().Substring(0, MIN_CHARS_MODEL_NAME);
+                // comparison; a shorter name is kept whole.
+                systemFamily = obj["SystemFamily"].ToString();
+                systemFamily = systemFamily.Substring(0, Math.Min(MIN_CHARS_MODEL_NAME, systemFamily.Length));
             }
 
             objCol = wmiCall("cimv2","Select * from Win32_BIOS");
 
-            foreach (ManagementObject obj in objCol)
+            foreach (ManagementObject obj in (IEnumerable)objCol ?? new ManagementObject[0])
                 {
                     serialNumber= obj["SerialNumber"].ToString();
                 }

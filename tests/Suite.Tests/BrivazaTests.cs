@@ -41,6 +41,12 @@ namespace Suite.Tests
                 Assert.Equal("0", sb.Reg(Warranty, "productInvalid"));
                 Assert.Equal(0, Queries(sb)); // not opted in
             }
+            using (var sb = Installed()) // a family name shorter than the part compared
+            {
+                sb.Write("machine.ini", File.ReadAllText(Path.Combine(Sandbox.Root, "stubs/machine.ini")).Replace("SystemFamily=103C_5335KV HP Pavilion", "SystemFamily=HP Envy"));
+                Assert.Equal(0, Brivaza(sb, "/a"));
+                Assert.Equal("20100102", sb.Reg(Warranty, "WSD"));
+            }
         }
 
         [Fact]
