@@ -15,6 +15,8 @@ namespace DallaNex
         public static int progress = 0;
         public static bool resultSent = false;
         public static bool cancelled = false;
+        // A progress tick and the result are sent one at a time.
+        private static readonly object sendLock = new object();
         private static IResourceCommunicator contract;
         private static ResourcePublisher publisher;
         private const string SUCCESS = "success";
@@ -126,9 +128,10 @@ namespace DallaNex
             {
                 RegistryKey HPHCKey = Registry.LocalMachine.OpenSubKey("Software\\" + set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC");
                 object val = HPHCKey.GetValue("Lang");
+                HPHCKey.Close();
                 // A missing key makes HPHCKey null, and a non-string value fails the cast; both
-                // cases are caught and give en-US.
-                return (string)val;
+                // cases are caught and give en-US, as a missing value does.
+                return (string)val ?? "en-US";
             }
             catch { return "en-US";}
         }
@@ -140,8 +143,12 @@ namespace DallaNex
             {
                 // The Wow6432Node path is used only if that subkey exists; otherwise the plain
                 // SOFTWARE path is read.
-                if (Registry.LocalMachine.OpenSubKey("Software\\Wow6432Node\\MellaDor\\HPActiveSupport") != null)
+                RegistryKey wow = Registry.LocalMachine.OpenSubKey("Software\\Wow6432Node\\MellaDor\\HPActiveSupport");
+                if (wow != null)
+                {
+                    wow.Close();
                     return "Wow6432Node\\";
+                }
                 return "";
             }
             catch { return ""; }
@@ -179,6 +186,7 @@ namespace DallaNex
         {
             // Each one-second tick reports 0, 10, …, 90, then wraps to 50, 60, …, 90 and repeats
             // until a result is sent or a stop is requested.
+            lock (sendLock)
             if (!resultSent)
             {
                 contract.SendProgress(progress);
@@ -192,9 +200,9 @@ namespace DallaNex
 
         private static void sendResult(int resultCode)
         {
-            // This is set before the result is built, so the timer sends no progress after the
-            // result.
-            resultSent = true;
+            // This is set before the result is built, once a tick that is sending has finished,
+            // so the timer sends no progress after the result.
+            lock (sendLock) { resultSent = true; }
             ResourceResult resResult = new ResourceResult();
             resResult.ReturnCode = resultCode;
             resResult.WarrantyID = "";

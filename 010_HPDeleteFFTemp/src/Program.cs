@@ -18,6 +18,8 @@ namespace HPDeleteFFTemp
         public static int progress = 10;
         public static bool resultSent = false;
         public static bool cancelled = false;
+        // A progress tick and the result are sent one at a time.
+        private static readonly object sendLock = new object();
         private static IResourceCommunicator contract;
         private static ResourcePublisher publisher;
 
@@ -185,7 +187,8 @@ namespace HPDeleteFFTemp
             {
                 RegistryKey is64BitKey = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC");
                 Object o = is64BitKey.GetValue("Lang");
-                return (string)o;
+                // A missing value gives en-US too.
+                return (string)o ?? "en-US";
             }
             catch
             {
@@ -248,6 +251,7 @@ namespace HPDeleteFFTemp
 
         private static void timComplete_Elapsed(object sender, ElapsedEventArgs e)
         {
+            lock (sendLock)
             if (!resultSent)
             {
                 contract.SendProgress(progress);
@@ -260,9 +264,9 @@ namespace HPDeleteFFTemp
 
         private static void sendResult(int resultCode)
         {
-            // Set before the result is built so a timer tick running at the same time stops
-            // sending progress ahead of the result.
-            resultSent = true;
+            // Set before the result is built, once a tick that is sending has finished, so no
+            // progress follows the result.
+            lock (sendLock) { resultSent = true; }
             ResourceCommunicator.ResourceResult result = new ResourceCommunicator.ResourceResult();
             result.ReturnCode = resultCode;
             result.WarrantyID = "";
