@@ -159,9 +159,10 @@ namespace PririVio
 
                     string code = convertLocaleCode(getUserLocale());
 
-                    // Keeps the text after the first hyphen of the culture name. Example: "en-GB"
-                    // gives "GB"; a script-tagged name like "sr-Latn-BA" gives "Latn-BA".
-                    return code.Substring(code.IndexOf("-") + 1);
+                    // Keeps the country: the text after the last hyphen of the culture name,
+                    // without a sort suffix. Example: "en-GB" gives "GB", "sr-Latn-BA" gives "BA"
+                    // and "es-ES_tradnl" gives "ES".
+                    return code.Substring(code.LastIndexOf("-") + 1).Split('_')[0];
                 }
                 else
                     return (string)regValue;
@@ -171,7 +172,7 @@ namespace PririVio
 
                 string code = convertLocaleCode(getUserLocale());
 
-                return code.Substring(code.IndexOf("-") + 1);
+                return code.Substring(code.LastIndexOf("-") + 1).Split('_')[0];
             }
             
         }
@@ -378,16 +379,17 @@ namespace PririVio
                 configDll = loadConfigLogic();
                 Assembly garrira_tempAssembly = loadAsm();
 
-                // Up to two retries, 1.5 seconds apart, so loading gives up after three attempts
-                // and about three seconds of waiting.
+                // Up to two retries of each library, 1.5 seconds apart, so loading gives up after
+                // three attempts and about three seconds of waiting.
                 int i = 0;
-                while ((garrira_tempAssembly == null) && (i++ < 2))
+                while ((garrira_tempAssembly == null || configDll == null) && (i++ < 2))
                 {   
                     Thread.Sleep(1500);
-                    garrira_tempAssembly = loadAsm();
+                    configDll = configDll ?? loadConfigLogic();
+                    garrira_tempAssembly = garrira_tempAssembly ?? loadAsm();
                 }
                 
-                if (garrira_tempAssembly == null)
+                if (garrira_tempAssembly == null || configDll == null)
                     throw new Exception("Could not load the Configuration DLL.");
 
                 loadXmlFile( garrira_tempAssembly);
@@ -1815,6 +1817,7 @@ namespace PririVio
             object regValue;
             Registry = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + (set64BitPath() + @"MellaDor\HPActiveSupport\HPHC"));
             regValue = Registry.GetValue("Lang");            
+            Registry.Close();
             return (string)regValue;
         }
 
@@ -1829,6 +1832,7 @@ namespace PririVio
             object regValue;
             Registry = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + (set64BitPath() + @"MellaDor\HPActiveSupport"));
             regValue = Registry.GetValue("Path"); 
+            Registry.Close();
             return (string)regValue;
         }
 
@@ -1842,12 +1846,14 @@ namespace PririVio
             try
             {
                 string bits = "";
-                if (Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport") != null)
+                RegistryKey wow = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport");
+                if (wow != null)
                 {
-                    if (Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport").GetValue("Version", null) != null)
+                    if (wow.GetValue("Version", null) != null)
                     {
                         bits = @"Wow6432Node\";
                     }
+                    wow.Close();
                 }
                 return bits;
             }
