@@ -740,9 +740,11 @@ namespace InstallHPSA
                 // CreateSubKey opens the key if it exists and creates it otherwise. It only
                 // returns null when it fails, so the first call already ensures the key.
                 using (RegistryKey created = Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties"))
-                if (created == null)
                 {
-                    Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties")?.Close();
+                    if (created == null)
+                    {
+                        Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties")?.Close();
+                    }
                 }
                 RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\System Properties", true);
                 key.SetValue("UUID", strUUID);

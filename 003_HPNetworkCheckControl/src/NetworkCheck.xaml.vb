@@ -509,8 +509,8 @@ Partial Public Class NetworkCheck
     End Function
 
     ''' <summary>
-    ''' Returns an empty attributes value when no interface qualifies or there is no WLAN client, so profileName is then
-    ''' Nothing. If several qualify, the last one wins.
+    ''' Returns an empty attributes value when no interface qualifies or there is no WLAN
+    ''' client, so profileName is then Nothing. If several qualify, the last one wins.
     ''' </summary>
     Private Function getCurrentWirelessConnection() As Wlan.WlanConnectionAttributes
         Dim result As New Wlan.WlanConnectionAttributes

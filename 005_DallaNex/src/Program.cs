@@ -187,14 +187,16 @@ namespace DallaNex
             // Each one-second tick reports 0, 10, …, 90, then wraps to 50, 60, …, 90 and repeats
             // until a result is sent or a stop is requested.
             lock (sendLock)
-            if (!resultSent)
             {
-                contract.SendProgress(progress);
-                progress += 10;
+                if (!resultSent)
+                {
+                    contract.SendProgress(progress);
+                    progress += 10;
 
-                //if we have run through the loop once, reset the progress to 50%
-                if (progress == 100)
-                    progress = 50;
+                    //if we have run through the loop once, reset the progress to 50%
+                    if (progress == 100)
+                        progress = 50;
+                }
             }
         }
 

@@ -138,11 +138,7 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                     // The returned process is not waited on, because /persist keeps the instance
                     // alive; the two second sleep gives it time to start. A null return from Run
                     // is not detected here; the handle of a started one is released.
-                    Process persistent = ProcessHelper.Run(hpasset, arguments);
-                    if (persistent != null)
-                    {
-                        persistent.Close();
-                    }
+                    ProcessHelper.Run(hpasset, arguments)?.Close();
                     Thread.Sleep(2000);
                 }
                 catch (Exception e)

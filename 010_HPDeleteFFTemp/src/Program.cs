@@ -252,13 +252,15 @@ namespace HPDeleteFFTemp
         private static void timComplete_Elapsed(object sender, ElapsedEventArgs e)
         {
             lock (sendLock)
-            if (!resultSent)
             {
-                contract.SendProgress(progress);
-                progress += 5;
-                // The counter steps 10, 15, ... 95; on reaching 100 it drops back to 50, so the
-                // host never sees 100 before the real result arrives.
-                if (progress == 100) { progress = 50; }
+                if (!resultSent)
+                {
+                    contract.SendProgress(progress);
+                    progress += 5;
+                    // The counter steps 10, 15, ... 95; on reaching 100 it drops back to 50, so the
+                    // host never sees 100 before the real result arrives.
+                    if (progress == 100) { progress = 50; }
+                }
             }
         }
 

@@ -378,15 +378,15 @@ namespace PelroNo
 
         public void initialize()
         {
-            bool.TryParse(getValue("Recycle"), out recycle);
-            bool.TryParse(getValue("Temp"), out temp);
-            bool.TryParse(getValue("TempInternet"), out tempInternet);
-            bool.TryParse(getValue("TempInternetFirefox"), out tempInternetFirefox);
+            recycle = Convert.ToBoolean(getValue("Recycle"));
+            temp = Convert.ToBoolean(getValue("Temp"));
+            tempInternet = Convert.ToBoolean(getValue("TempInternet"));
+            tempInternetFirefox = Convert.ToBoolean(getValue("TempInternetFirefox"));
             chckDsk = getValue("ChkDisk");
-            bool.TryParse(getValue("WinChkDisk"), out winChkDsk);
-            bool.TryParse(getValue("SystemRestore"), out sysRestore);
-            bool.TryParse(getValue("Defrag"), out defrag);
-            bool.TryParse(getValue("Restart"), out restart);
+            winChkDsk = Convert.ToBoolean(getValue("WinChkDisk"));
+            sysRestore = Convert.ToBoolean(getValue("SystemRestore"));
+            defrag = Convert.ToBoolean(getValue("Defrag"));
+            restart = Convert.ToBoolean(getValue("Restart"));
         }
 
         public void readXML()
@@ -426,8 +426,8 @@ namespace PelroNo
                 }
             }
             reader.Close();
-            // A missing element gives an empty string, which initialize reads as false.
-            return "";
+            // A missing element gives null, which Convert.ToBoolean in initialize reads as false.
+            return null;
         }
     }
 
