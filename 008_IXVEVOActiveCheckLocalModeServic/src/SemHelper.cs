@@ -40,9 +40,8 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
 
                     // Set data flag for ACLM
                     string ts = DateTime.Now.ToString("yyyyMMddHHmm");
-                    // The registry markers are written only when the lock is newly taken. A
-                    // failure here after the file was created leaves the file in place but returns
-                    // false.
+                    // The registry markers are written only when the lock is newly taken. WriteReg
+                    // reports a failed write by its result and never throws, so the lock still holds.
                     RegistryHelper.WriteReg("Velvito-Calmelix\\CPSS\\ActiveCheck", "timestamp", ts);
                     RegistryHelper.WriteReg("Velvito-Calmelix\\CPSS\\HPAsset", "timestamp", ts);
                     // "10" is stored as a string; its unit is not set here.

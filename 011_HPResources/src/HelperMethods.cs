@@ -470,8 +470,15 @@ namespace HPResources
                 {
 
                     RegistryKey rk = Registry.LocalMachine.CreateSubKey(curSetting);
-                    rk.SetValue("RedirectURL", res.RedirectURL);
-                    rk.SetValue("CSS", res.CSS);
+                    // The server's escalation page may have no RedirectURL or CSS; each one given is written.
+                    if (res.RedirectURL != null)
+                    {
+                        rk.SetValue("RedirectURL", res.RedirectURL);
+                    }
+                    if (res.CSS != null)
+                    {
+                        rk.SetValue("CSS", res.CSS);
+                    }
                 }
 
 
