@@ -41,7 +41,7 @@ namespace IXVEVO.ActiveCheckLocalMode.ServiceFacade
                     // Set data flag for ACLM
                     string ts = DateTime.Now.ToString("yyyyMMddHHmm");
                     // The registry markers are written only when the lock is newly taken. WriteReg
-                    // reports a failed write by its result and never throws, so the lock still holds.
+                    // reports a failed write by its result and never throws, so the lock holds.
                     RegistryHelper.WriteReg("Velvito-Calmelix\\CPSS\\ActiveCheck", "timestamp", ts);
                     RegistryHelper.WriteReg("Velvito-Calmelix\\CPSS\\HPAsset", "timestamp", ts);
                     // "10" is stored as a string; its unit is not set here.

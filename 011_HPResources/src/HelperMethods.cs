@@ -470,7 +470,7 @@ namespace HPResources
                 {
 
                     RegistryKey rk = Registry.LocalMachine.CreateSubKey(curSetting);
-                    // The server's escalation page may have no RedirectURL or CSS; each one given is written.
+                    // A server's escalation page may lack RedirectURL or CSS; each given one is written.
                     if (res.RedirectURL != null)
                     {
                         rk.SetValue("RedirectURL", res.RedirectURL);
