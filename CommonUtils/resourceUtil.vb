@@ -20,7 +20,7 @@ Public Class ResourceUtil
         internalResourceFile = "." + internalResourceFile
 
         Dim objStreamReader As Stream
-        Dim objStreamWriter As FileInfo
+        Dim saveFileInfo As FileInfo
         Dim fileWriter As FileStream
         Dim dataLengthToRead As Integer
         Dim dataBuffer As Byte()
@@ -29,9 +29,9 @@ Public Class ResourceUtil
         Dim bytesRead As Integer
 
         'Get file info for the output file
-        objStreamWriter = New FileInfo(saveFile)
+        saveFileInfo = New FileInfo(saveFile)
         'Create quick disk-based file stream for writing out the prequisite dll
-        fileWriter = objStreamWriter.Create
+        fileWriter = saveFileInfo.Create
         ' Manifest names are assembly name plus "." plus file name, e.g. "Setup.a.dll" for an
         ' entry assembly named Setup.
         objStreamReader = entry_assembly.GetManifestResourceStream(entry_assembly.GetName.Name + internalResourceFile)
