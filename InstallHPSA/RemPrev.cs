@@ -113,7 +113,7 @@ namespace InstallHPSA
                 process.StartInfo.CreateNoWindow = true;
                 process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
                 process.Start();
-                process.WaitForExit(0xdbba0).ToString();
+                process.WaitForExit(900000);
                 exitCode = process.ExitCode;
                 Program.sbInstall.AppendLine("Executing: wscript.exe \"" + Application.StartupPath + "\\HPHASInstall.jse\" PRE");
                 Program.sbInstall.AppendLine("Exit Code: " + exitCode.ToString());
@@ -150,14 +150,14 @@ namespace InstallHPSA
             try
             {
                 int exitCode;
-                Process process2 = new Process();
-                process2.StartInfo.FileName = Application.StartupPath + @"\HPHASUtil.exe";
-                process2.StartInfo.Arguments = "/hasinstall";
-                process2.StartInfo.CreateNoWindow = true;
-                process2.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
-                process2.Start();
-                process2.WaitForExit(0xdbba0).ToString();
-                exitCode = process2.ExitCode;
+                Process process = new Process();
+                process.StartInfo.FileName = Application.StartupPath + @"\HPHASUtil.exe";
+                process.StartInfo.Arguments = "/hasinstall";
+                process.StartInfo.CreateNoWindow = true;
+                process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
+                process.Start();
+                process.WaitForExit(900000);
+                exitCode = process.ExitCode;
                 Program.sbInstall.AppendLine("Executing: " + Application.StartupPath + "\\HPHASUtil.exe /hasinstall");
                 Program.sbInstall.AppendLine("Exit Code: " + exitCode.ToString());
             }
@@ -216,11 +216,11 @@ namespace InstallHPSA
             try
             {
                 int exitCode;
-                Process process2 = new Process();
-                process2.StartInfo.FileName = System.Environment.GetEnvironmentVariable("temp") + @"\UninstallHPSA.exe";
-                process2.Start();
-                process2.WaitForExit();
-                exitCode = process2.ExitCode;
+                Process process = new Process();
+                process.StartInfo.FileName = System.Environment.GetEnvironmentVariable("temp") + @"\UninstallHPSA.exe";
+                process.Start();
+                process.WaitForExit();
+                exitCode = process.ExitCode;
                 Program.sbInstall.AppendLine("Executing: " + System.Environment.GetEnvironmentVariable("temp") + "\\UninstallHPSA.exe");
                 Program.sbInstall.AppendLine("Exit Code: " + exitCode.ToString());
                 Program.sbInstall.AppendLine("");
@@ -323,9 +323,7 @@ namespace InstallHPSA
 
                     bool bInstallTray = false;
 
-                    int subAppVersionUpgrading = Program.VersionUpgrading;
-
-                    if ((subAppVersionUpgrading < 6))
+                    if (Program.VersionUpgrading < 6)
                         bInstallTray = true;
                     else
                     {
@@ -377,15 +375,15 @@ namespace InstallHPSA
             try
             {
                 int exitCode;
-                Process process2 = new Process();
-                process2.StartInfo.FileName = "msiexec";
+                Process process = new Process();
+                process.StartInfo.FileName = "msiexec";
                
                 string cmd = "/x " + this.SFSettings.ProductGuid + " /qn";
-                process2.StartInfo.Arguments = cmd;
+                process.StartInfo.Arguments = cmd;
 
-                process2.Start();
-                process2.WaitForExit();
-                exitCode = process2.ExitCode;
+                process.Start();
+                process.WaitForExit();
+                exitCode = process.ExitCode;
                 Program.sbInstall.AppendLine("Executing: /x " + this.SFSettings.ProductGuid + " /qn");
                 Program.sbInstall.AppendLine("Exit Code: " + exitCode.ToString());
             }
@@ -417,14 +415,14 @@ namespace InstallHPSA
                 if (doCeemInstall)
                 {
                     int exitCode;
-                    Process process2 = new Process();
-                    process2.StartInfo.WorkingDirectory = System.Environment.GetEnvironmentVariable("temp") + @"\Ceement";
-                    process2.StartInfo.FileName = System.Environment.GetEnvironmentVariable("temp") + @"\Ceement\install.cmd";
-                    process2.StartInfo.CreateNoWindow = true;
-                    process2.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
-                    process2.Start();
-                    process2.WaitForExit();
-                    exitCode = process2.ExitCode;
+                    Process process = new Process();
+                    process.StartInfo.WorkingDirectory = System.Environment.GetEnvironmentVariable("temp") + @"\Ceement";
+                    process.StartInfo.FileName = System.Environment.GetEnvironmentVariable("temp") + @"\Ceement\install.cmd";
+                    process.StartInfo.CreateNoWindow = true;
+                    process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden;
+                    process.Start();
+                    process.WaitForExit();
+                    exitCode = process.ExitCode;
                     Program.sbInstall.AppendLine("Executing: " + System.Environment.GetEnvironmentVariable("temp") + "\\Ceement\\install.cmd");
                     Program.sbInstall.AppendLine("Exit Code: " + exitCode.ToString());
                 }

@@ -907,12 +907,12 @@ namespace InstallHPSA
         /// </summary>
         private static string getMainAppPath()
         {
-            string location2 = Environment.GetEnvironmentVariable("programfiles");
+            string location = Environment.GetEnvironmentVariable("programfiles");
             if (is64BitSystem())
             {
-                location2 += " (x86)";
+                location += " (x86)";
             }
-            return location2 + "\\MellaDor\\IXVEVO Support Framework\\";
+            return location + "\\MellaDor\\IXVEVO Support Framework\\";
         }
         private static string getHPTCAPath()
         {
@@ -928,11 +928,11 @@ namespace InstallHPSA
         /// </summary>
         private static string set64BitPath()
         {
-            string strPath2 = "";
+            string strPath = "";
             try
             {
                 //for 32bit OS
-                strPath2 = "";
+                strPath = "";
 
                 //for 64bit OS
                 RegistryKey wow = Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport");
@@ -940,12 +940,12 @@ namespace InstallHPSA
                 {
                     if (wow.GetValue("Version") != null)
                     {
-                        strPath2 = "Wow6432Node\\";
+                        strPath = "Wow6432Node\\";
                     }
                     wow.Close();
                 }
 
-                return strPath2;
+                return strPath;
             }
             catch
             {
