@@ -392,8 +392,8 @@ Partial Public Class NetworkCheck
 
         If postMetrics Then
             Try
-                Dim u2 As Uri = New Uri(url)
-                WebBrowser1.Navigate(u2)
+                Dim metricsUri As Uri = New Uri(url)
+                WebBrowser1.Navigate(metricsUri)
             Catch ex As Exception
                 If isDebug Then debugMessage("Exception in checkInternetIP, while navigating to url on webbrowser1: " & ex.Message)
             End Try
