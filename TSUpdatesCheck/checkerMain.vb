@@ -45,7 +45,7 @@ Module checkerMain
             Exit Sub
         End If
 
-        Dim arg1 = My.Application.CommandLineArgs.Item(0)
+        Dim launchParam = My.Application.CommandLineArgs.Item(0)
 
         'check if debug key exists
         Try
@@ -63,7 +63,7 @@ Module checkerMain
         totalPhysicalMemory = compInfo.TotalPhysicalMemory
 
         ' process the launch param
-        Select Case arg1
+        Select Case launchParam
             Case "startup"
                 If isDebug Then debugMessage("launch param is startup")
 
