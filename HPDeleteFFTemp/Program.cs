@@ -35,10 +35,10 @@ namespace HPDeleteFFTemp
 
                 initializeCommunication("HPDeleteFFTemp");
                 initializeTimer();
-                int r = deleteTempInternetFirefox();
+                int exitCode = deleteTempInternetFirefox();
                 if (cancelled) { cancel(); }
-                sendResult(r);
-                Environment.Exit(r);
+                sendResult(exitCode);
+                Environment.Exit(exitCode);
             }
             catch
             {
@@ -185,14 +185,14 @@ namespace HPDeleteFFTemp
         {
             try
             {
-                RegistryKey is64BitKey = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC");
-                Object o = is64BitKey.GetValue("Lang");
+                RegistryKey HPHCKey = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC");
+                Object o = HPHCKey.GetValue("Lang");
                 // A missing value gives en-US too.
                 return (string)o ?? "en-US";
             }
             catch
             {
-                // Also reached when the key is missing, since is64BitKey is then null.
+                // Also reached when the key is missing, since HPHCKey is then null.
                 return "en-US";
             }
         }
