@@ -25,7 +25,7 @@ namespace Suite.Tests
         /// <summary>Builds a configuration DLL the way the suite ships it: GARRIRA_CONFIG.xml embedded.</summary>
         internal static void ConfigDll(Sandbox sb, string transform)
         {
-            string xml = File.ReadAllText(Path.Combine(Sandbox.Root, "006_PririVio/GARRIRA_Config/GARRIRA_CONFIG.xml"));
+            string xml = File.ReadAllText(Path.Combine(Sandbox.Root, "GARRIRA_Config/GARRIRA_CONFIG.xml"));
             string xmlFile = sb.Write("GARRIRA_CONFIG.xml", transform == null ? xml : xml.Replace(transform.Split('|')[0], transform.Split('|')[1]));
             var options = new CompilerParameters { OutputAssembly = sb[App + "Resources/GARRIRA_Config.dll"] };
             options.CompilerOptions = "\"/resource:" + xmlFile + ",GARRIRA_Config.GARRIRA_CONFIG.xml\"";
