@@ -251,18 +251,18 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
         private void MergeExclusionList()
         {
             // FilteredObjects.xml.
-            string path1 = PathHelper.Combine(ACLMConstants.ACLMHomeConstant, "FilteredObjects.xml");
+            string filteredObjectsFile = PathHelper.Combine(ACLMConstants.ACLMHomeConstant, "FilteredObjects.xml");
             // ExclusionList.xml.
-            string path2 = PathHelper.Combine(ACLMConstants.ACLMHomeConstant, "ExclusionList.xml");
+            string exclusionListFile = PathHelper.Combine(ACLMConstants.ACLMHomeConstant, "ExclusionList.xml");
             // ExclusionData.xml; it is backed up before being overwritten so a cancel can restore
             // it.
-            string path3 = PathHelper.Combine(ACLMConstants.ACLMHomeConstant, "ExclusionData.xml");
+            string exclusionDataFile = PathHelper.Combine(ACLMConstants.ACLMHomeConstant, "ExclusionData.xml");
 
             bool bFiltered = true;
             // Backup exclud data data
             try
             {
-                this.BackupFileToTempDir(path3);
+                this.BackupFileToTempDir(exclusionDataFile);
 
                 XmlDocument doc1 = new XmlDocument();
                 // A null resolver stops the loaded files from fetching external DTDs or entities.
@@ -270,24 +270,24 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
 
                 // With neither source file present, ExclusionData.xml is left as it is instead of
                 // being replaced by an empty document.
-                if (!File.Exists(path1) && !File.Exists(path2))
+                if (!File.Exists(filteredObjectsFile) && !File.Exists(exclusionListFile))
                 {
                     bFiltered = false;
                 }
-                else if (!File.Exists(path2))
+                else if (!File.Exists(exclusionListFile))
                 {
-                    doc1.Load(path1);
+                    doc1.Load(filteredObjectsFile);
                 }
-                else if (!File.Exists(path1))
+                else if (!File.Exists(filteredObjectsFile))
                 {
-                    doc1.Load(path2);
+                    doc1.Load(exclusionListFile);
                 }
                 else
                 {
-                    doc1.Load(path1);
+                    doc1.Load(filteredObjectsFile);
                     XmlDocument doc2 = new XmlDocument();
                     doc2.XmlResolver = null;
-                    doc2.Load(path2);
+                    doc2.Load(exclusionListFile);
 
                     XmlElement docRoot1 = doc1.DocumentElement;
                     // Every child of the EXCLUSIONLIST root in ExclusionList.xml is appended under
@@ -303,12 +303,12 @@ namespace IXVEVO.ActiveCheckLocalMode.DetectEngine
 
                 if (bFiltered)
                 {
-                    doc1.Save(path3);
+                    doc1.Save(exclusionDataFile);
                 }
             }
             catch (Exception ex)
             {
-                LogUtil.LogMsg(string.Format("[    Error] MergeExclusionList - failed to build {0}. Reason is {1}", path3, ex.Message));
+                LogUtil.LogMsg(string.Format("[    Error] MergeExclusionList - failed to build {0}. Reason is {1}", exclusionDataFile, ex.Message));
             }
         }
 
