@@ -16,7 +16,7 @@ namespace Suite.Tests
             sb.Write("srv/ACLM/App/AppUpdate.xml", "<AppUpdate><File>hotfix.txt</File><File>Inventory/Extra.ini</File></AppUpdate>");
             sb.Write("srv/ACLM/App/hotfix.txt", "hotfix 2");
             sb.Write("srv/ACLM/App/Inventory/Extra.ini", "[Inventory]");
-            string aclm = Path.Combine(Sandbox.Root, "009_IXVEVOActiveCheckLocalModeSessio/ACLMHome/");
+            string aclm = Path.Combine(Sandbox.Root, "IXVEVO.ActiveCheckLocalMode.SessionManager/ACLMHome/");
             sb.Write("srv/ACLM/Obj/Master.config", File.ReadAllText(aclm + "Master.config"));
             foreach (string file in new[] { "Inventory/Hardware.ini", "Inventory/Software.ini", "Inventory/SysID.ini", "IssueLists/Standard.xml", "IssueLists/SysID.xml" })
                 sb.Write("srv/ACLM/Obj/" + file, File.ReadAllText(aclm + file).Replace("</IssueList>", "<!-- served --></IssueList>") + (file.EndsWith(".ini") ? "; served\n" : ""));

@@ -478,8 +478,8 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager
                         HPAssetInventory(configFilePath, xmlOutputFilePath);
                     }
 
-                    string productLine = HPAsset.HPAssetGetArchitecture(xmlOutputFilePath);
-                    RegistryHelper.WriteReg("MellaDor\\CPSS\\ActiveCheck", "Architecture", productLine);
+                    string architecture = HPAsset.HPAssetGetArchitecture(xmlOutputFilePath);
+                    RegistryHelper.WriteReg("MellaDor\\CPSS\\ActiveCheck", "Architecture", architecture);
                 }
 
                 // Get CPCMachineType from registry if not exist, i will get it from report
@@ -490,8 +490,8 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager
                         HPAssetInventory(configFilePath, xmlOutputFilePath);
                     }
 
-                    string productLine = HPAsset.HPAssetGetCpcMachineType(xmlOutputFilePath);
-                    RegistryHelper.WriteReg("MellaDor\\CPSS\\ActiveCheck", "CpcMachineType", productLine);
+                    string cpcMachineType = HPAsset.HPAssetGetCpcMachineType(xmlOutputFilePath);
+                    RegistryHelper.WriteReg("MellaDor\\CPSS\\ActiveCheck", "CpcMachineType", cpcMachineType);
                 }
 
                 // delete temp xml file
@@ -746,9 +746,9 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager
             {
                 string assemblyForIDImpl = this.GetAssemblyFileByName(XmlHelper.GetValue(ACLMConstants.ACLMConfigFileConstant, "Detect/ImplementClass", "AssemblyName"));
                 string typeForIDImpl = XmlHelper.GetValue(ACLMConstants.ACLMConfigFileConstant, "Detect/ImplementClass", "ClassName");
-                string assemblyForIUI = this.GetAssemblyFileByName(XmlHelper.GetValue(ACLMConstants.ACLMConfigFileConstant, "Detect/Interface", "AssemblyName"));
-                string typeForIUI = XmlHelper.GetValue(ACLMConstants.ACLMConfigFileConstant, "Detect/Interface", "ClassName");
-                workerId = (IDetect)ProxyManager.GenerateProxy(assemblyForIDImpl, typeForIDImpl, assemblyForIUI, typeForIUI);
+                string assemblyForIDI = this.GetAssemblyFileByName(XmlHelper.GetValue(ACLMConstants.ACLMConfigFileConstant, "Detect/Interface", "AssemblyName"));
+                string typeForIDI = XmlHelper.GetValue(ACLMConstants.ACLMConfigFileConstant, "Detect/Interface", "ClassName");
+                workerId = (IDetect)ProxyManager.GenerateProxy(assemblyForIDImpl, typeForIDImpl, assemblyForIDI, typeForIDI);
             }
             catch (TypeInitializationException e)
             {

@@ -56,8 +56,8 @@ namespace IXVEVO.ActiveCheckLocalMode.SessionManager {
 			ProxyGenerator proxyGenerator = (ProxyGenerator) transientDomain.CreateInstanceAndUnwrap(assemblyName, qualifiedClassName);
 			// The scratch copies are passed on, not the originals, so only files that get deleted
 			// later are ever loaded.
-			string localizedClassAssemblyFile = tempDirectory + "/" + Path.GetFileName(classAssemblyFilename);;
-			string localizedInterfaceAssemblyFile = tempDirectory + "/" + Path.GetFileName(interfaceAssemblyFilename);;
+			string localizedClassAssemblyFile = tempDirectory + "/" + Path.GetFileName(classAssemblyFilename);
+			string localizedInterfaceAssemblyFile = tempDirectory + "/" + Path.GetFileName(interfaceAssemblyFilename);
 
 			// The key lets UnloadDynamicAppDomain find this domain again. The cast throws if the
 			// compiled class does not implement ISupportUnloading; a failed proxy's domain is
