@@ -40,7 +40,7 @@ namespace HPResources
         /// </summary>
         internal void loadLearnXml()
         {
-            string resLocation = HelperMethods.getMainAppPath() + "Resources\\GARRIRA_H1S.xml"; ;
+            string resLocation = HelperMethods.getMainAppPath() + "Resources\\GARRIRA_H1S.xml";
             localXml = new XmlDocument();
             localXml.XmlResolver = null;
             try
@@ -456,7 +456,7 @@ namespace HPResources
         internal void downloadResources()
         {
             string strRoot = System.Environment.GetEnvironmentVariable("windir");
-            bool OS = HelperMethods.checkVista();
+            bool isVista = HelperMethods.checkVista();
             bool isH1SDeleted = false;
 
             // Download all files from server
@@ -469,7 +469,7 @@ namespace HPResources
             }
 
             //Close H&S if supported OS is not VISTA
-            if (!OS)
+            if (!isVista)
             {
                 if (isH1SDeleted)
                     HelperMethods.endHelpUpd();

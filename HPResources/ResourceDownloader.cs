@@ -204,7 +204,7 @@ namespace HPResources
         /// </summary>
         internal void loadLocalXml()
         {
-            string resLocation = HelperMethods.getMainAppPath() + "Resources\\GARRIRA_Resources.xml"; ;
+            string resLocation = HelperMethods.getMainAppPath() + "Resources\\GARRIRA_Resources.xml";
             localXml = new XmlDocument();
             localXml.XmlResolver = null;
             try

@@ -40,7 +40,7 @@ namespace HPResources
         /// </summary>
         internal void loadDisclaimerXml()
         {
-            string resLocation = HelperMethods.getMainAppPath() + "Resources\\Disc\\GARRIRA_Disc.xml"; ;
+            string resLocation = HelperMethods.getMainAppPath() + "Resources\\Disc\\GARRIRA_Disc.xml";
             localXml = new XmlDocument();
             localXml.XmlResolver = null;
             try

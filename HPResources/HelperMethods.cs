@@ -370,8 +370,7 @@ namespace HPResources
             {
                 RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + "MellaDor\\CPSS");
                 object serverName = rk.GetValue("ServerName");
-                string server = (string)serverName;
-                return (server);
+                return (string)serverName;
             }
             catch
             {
