@@ -898,11 +898,10 @@ namespace BRIVAZA
                 // falls more than 180 days before it. For example, manufacture 20200101 and
                 // warranty 20200801 give 20200801 - 180 days = 20200203, which is after the
                 // manufacture date, so the date is invalid.
-                int hardCodedValidMonths = -180;
+                int hardCodedValidDays = -180;
 
-                DateTime temp = new DateTime();
-                temp = (DateTime)manufactureDate.getDate();
-                int i = temp.CompareTo(warrantyDate.getDate().AddDays(hardCodedValidMonths));
+                DateTime temp = manufactureDate.getDate();
+                int i = temp.CompareTo(warrantyDate.getDate().AddDays(hardCodedValidDays));
                 if (i < 0)
                 {
                     isValid = false;
@@ -993,9 +992,9 @@ namespace BRIVAZA
             string date = readRegistryValueHKLM(getRegPath() + "\\GARRIRA\\Warranty", "WSD_Check");
             if (date != null)
             {
-                GARRIRADate date2 = new GARRIRADate();
-                date2.setDate(date);
-                return Convert.ToDateTime(DateTime.Now, new CultureInfo("en-US")).Subtract(date2.getDate()).Days;
+                GARRIRADate lastCheckDate = new GARRIRADate();
+                lastCheckDate.setDate(date);
+                return Convert.ToDateTime(DateTime.Now, new CultureInfo("en-US")).Subtract(lastCheckDate.getDate()).Days;
             }
             // With no recorded last check, this large day count makes every "days since last
             // check" test pass.
