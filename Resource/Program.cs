@@ -40,8 +40,7 @@ namespace Resource
             {
                 bool boolUninstallFlag = false;
                 int intReturnCode = 0;
-                DateTime dt = new DateTime();
-               dt = System.DateTime.Now; 
+                DateTime dt = System.DateTime.Now;
                 DebugLog.Add("Resource.exe started: " + dt.ToString());
                 // The folder is created even when logging is off, because the write in either exit
                 // path expects it to exist.
@@ -62,12 +61,12 @@ namespace Resource
                 if (args.Length > 0)
                 {
                     DebugLog.Add("Arguments detected.");
-                    for (int x2 = 0; x2 < args.Length; x2++)
+                    for (int i = 0; i < args.Length; i++)
                     {
-                        DebugLog.Add("Argument " + (x2 + 1).ToString() + " : " + args[x2]);
+                        DebugLog.Add("Argument " + (i + 1).ToString() + " : " + args[i]);
                         // Any argument equal to "/uninstall", in any case and at any position,
                         // selects uninstall. All other arguments are only logged.
-                        if (args[x2].ToLower() == "/uninstall")
+                        if (args[i].ToLower() == "/uninstall")
                         {
                             boolUninstallFlag = true;
                             DebugLog.Add("Uninstall argument detected.  boolUninstallFlag = 'true'");

@@ -79,16 +79,16 @@ namespace Resource
                 productName = productName.ToLower();
 
                 /// Loop through each name to check for a match.
-                int x2 = 0;
+                int i = 0;
                 if (!String.IsNullOrEmpty(productName))
                 {
                     DebugLog.Add("HPThermalDetection.IsThermalSupported().TestProductName() productName is not Null or Empty");
                     DebugLog.Add("HPThermalDetection.IsThermalSupported().TestProductName(): Entering FOR loop");
                     // Substring match, so a supported family name embedded anywhere in the name is
                     // accepted.
-                    for (x2 = 0; x2 < strArraySupportedProductNames.Length; x2++)
+                    for (i = 0; i < strArraySupportedProductNames.Length; i++)
                     {
-                        if (productName.Contains(strArraySupportedProductNames[x2]))
+                        if (productName.Contains(strArraySupportedProductNames[i]))
                         {
                             DebugLog.Add("HPThermalDetection.IsThermalSupported().TestProductName(): Product match found.");
                             returnset[0] = true; returnset[1] = DebugLog;
