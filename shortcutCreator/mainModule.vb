@@ -63,7 +63,7 @@ Public Module mainModule
             nativeResourceMgr.StringResourceModify(resourceDLL, resourceId, res.resValue, res.LCID)
         Next
 
-        '3. call shortcut setting function
+        'call shortcut setting function
         Console.Out.WriteLine("Calling SHSetLocalizedName, shortcutPath=" & shortcutPath & "; resourceDLL=" & resourceDLL & "; resourceId=" & resourceId.ToString)
         ' The result is an HRESULT and only zero counts as success, so other success codes are
         ' reported as failure.
