@@ -399,7 +399,7 @@ namespace PelroNo
                 XmlNodeType nType = reader.NodeType;
                 if (nType == XmlNodeType.Element)
                 {
-                    System.Windows.Forms.MessageBox.Show(reader.Name.ToString());
+                    System.Windows.Forms.MessageBox.Show(reader.Name);
                 }
             }
             reader.Close();
@@ -415,7 +415,7 @@ namespace PelroNo
             while (reader.Read())
             {
                 XmlNodeType nType = reader.NodeType;
-                if (nType == XmlNodeType.Element && reader.Name.ToString() == element)
+                if (nType == XmlNodeType.Element && reader.Name == element)
                 {
                     // Moves onto the element's text node; an empty element yields the next node's
                     // value instead.
