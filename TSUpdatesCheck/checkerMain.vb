@@ -963,7 +963,7 @@ Module checkerMain
                 If isDebug Then debugMessage("loading localization.xml")
                 Dim myExec As Assembly = Assembly.GetEntryAssembly
                 'read messages from the embedded localization file 
-                Dim assemblyName As String = CStr(myExec.GetName().Name)
+                Dim assemblyName As String = myExec.GetName().Name
                 ' The resource name is the entry assembly's name plus ".localization.xml". The
                 ' document is loaded once and reused while DocumentElement is set. A failed load
                 ' leaves it empty, so the next call tries again.
