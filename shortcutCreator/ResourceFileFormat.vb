@@ -73,7 +73,7 @@ Public Class ResourceFileFormat
         Try
             If localeLookupXmlDoc.DocumentElement Is Nothing Then
                 Dim localAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-                Dim appName As String = localAssembly.GetName.Name.ToString()
+                Dim appName As String = localAssembly.GetName.Name
                 localeLookupXmlDoc.Load(localAssembly.GetManifestResourceStream(appName & ".localesLookup.xml"))
             End If
         Catch ex As Exception
