@@ -772,14 +772,14 @@ namespace InstallHPSA
             {//IXVEVO Hard Drive Check - version 2.5 - search for hard coded paths            
                 Process.Start("Regedit.exe", "/S \"" + Application.StartupPath + "\\HDDDriveOption.reg\"");
                 string hp = Environment.GetEnvironmentVariable("programfiles");
-                RegistryKey reg1 = Registry.LocalMachine.OpenSubKey("Software\\Classes\\Drive\\Shell\\IXVEVO Hard Drive Check\\command", true);
-                reg1.SetValue("", hp + "\\mellador\\hp hard drive check\\hphdc.exe");
+                RegistryKey commandKey = Registry.LocalMachine.OpenSubKey("Software\\Classes\\Drive\\Shell\\IXVEVO Hard Drive Check\\command", true);
+                commandKey.SetValue("", hp + "\\mellador\\hp hard drive check\\hphdc.exe");
 
                 //load the 64bit enry for 64 bit platforms
                 if (is64BitSystem())
                 {
                     hp = Environment.GetEnvironmentVariable("ProgramFiles(x86)");
-                    reg1.SetValue("", hp + "\\mellador\\hp hard drive check\\hphdc.exe");
+                    commandKey.SetValue("", hp + "\\mellador\\hp hard drive check\\hphdc.exe");
                 }
             }
             catch { }
